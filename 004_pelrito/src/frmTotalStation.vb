@@ -1,0 +1,6 @@
+''' <summary>
+''' Layout comes from InitializeComponent; this class adds no behaviour.
+''' </summary>
+Public Class frmTotalStation
+
+End Class
