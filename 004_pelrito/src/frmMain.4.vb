@@ -114,7 +114,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub frmMain_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub frmMain_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         ' Enter and F3 handling apply only to the Plotbox workflow.
         If GetConfigSetting("WORKFLOW") <> "Plotbox" Then Exit Sub
 
@@ -142,7 +142,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub frmMain_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub frmMain_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
 
         ' Arrow keys move the grid row only while the data view is shown.
         If Me.myDataView.Visible = True Then
@@ -210,7 +210,7 @@ Partial Public Class frmMain
         Return True
     End Function
 
-    Private Sub frmMain_Load(sender As System.Object, e As System.EventArgs)
+    Private Sub frmMain_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
 
         If isMETesting() Then
             MessageBox.Show("Release Test1")

@@ -100,12 +100,9 @@ Partial Public Class frmMain
 
 #Region "Member Variables"
 
-    ''' <summary>
-    ''' Flags start False, counters zero and object references Nothing until code sets them.
-    ''' </summary>
-    Private _bFirstTime As Boolean
+    Private _bFirstTime As Boolean = True
 
-    Private _myDataEngine As pelritoDataEngine
+    Private _myDataEngine As New pelritoDataEngine
     Private _bRecordFromMap As Boolean
     Private _bAsBuiltMode As Boolean
     Private _bEditedFromMainMenu As Boolean
@@ -136,7 +133,7 @@ Partial Public Class frmMain
     Private _bRapidRecordFromMap As Boolean
 
     Private _fSourceLinearFeature As pelritoDataEngine.pelritoFeature
-    Private _bFirstGPS As Boolean
+    Private _bFirstGPS As Boolean = True
     Private _bCurrentlyinTol As Boolean
     Private _dTargetAccuracy As Double
     Private _dAbsoluteAccuracy As Double
@@ -160,7 +157,7 @@ Partial Public Class frmMain
 
     Private _bGeomChange As Boolean
 
-    Private _bFirstTimeMapView As Boolean
+    Private _bFirstTimeMapView As Boolean = True
 
     Private _iAveragingCnt As Integer
     Private _bAvCaptureCancel As Boolean

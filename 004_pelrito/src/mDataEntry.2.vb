@@ -196,11 +196,11 @@ Partial Public Class mDataEntry
     ''' <summary>
     ''' Compiled with saving off, so this dump never writes the XSP cache or the run file.
     ''' </summary>
-    Private Sub mySIP_eDumpRequest()
+    Private Sub mySIP_eDumpRequest() Handles mySIP.eDumpRequest
         Dim sJSON As String = CompileJSNfromGrid(False)
         pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\Cache\Current.jsn", sJSON)
     End Sub
-    Private Sub mySIP_eSIPAuxEvent(ByVal sField As String, ByVal sNewValue As String)
+    Private Sub mySIP_eSIPAuxEvent(ByVal sField As String, ByVal sNewValue As String) Handles mySIP.eSIPAuxEvent
         If sNewValue = "!RECENTPHOTOUPDATE" Then
             Dim sImplilicatePhotos As String = CompileAvailableRecentPhotos()
             mySIP.ReloadList(sImplilicatePhotos)
@@ -335,7 +335,7 @@ Partial Public Class mDataEntry
         Return sResult
     End Function
 
-    Private Sub mySIP_eSIPcomplete(ByVal bAccepted As Boolean, ByVal sField As String, ByVal sNewValue As String, ByVal bAdvance As Boolean)
+    Private Sub mySIP_eSIPcomplete(ByVal bAccepted As Boolean, ByVal sField As String, ByVal sNewValue As String, ByVal bAdvance As Boolean) Handles mySIP.eSIPcomplete
 
         Dim iRowStep As Integer = 1
         Dim iReturnRow As Integer

@@ -239,7 +239,7 @@ Partial Public Class mDataEntry
                         End If
                     Case "!HADAM"
                         ' This is called whatever sFullGEOM holds, including "".
-                        SetGridField(sFieldName, GenHaddamsKey(sFullGEOM, sFieldName))
+                        SetGridField(sFieldName, GenDalvelorKey(sFullGEOM, sFieldName))
                 End Select
             End If
             ' m must advance for value rows too, or it would drift out of step with the For Each

@@ -45,7 +45,7 @@ Partial Public Class mDataEntry
         ' Only a first entry ending in ".TXT" (case-sensitive) names a cache file, and that file
         ' receives this record's FOID.
         If sFirstChildFeature.EndsWith(".TXT") Then
-            pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sFirstChildFeature, _sFOID)
+            pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sFirstChildFeature, _sFOID)
         End If
     End Sub
 
@@ -105,10 +105,10 @@ Partial Public Class mDataEntry
                     If sData.Contains("-AUTOINC") AndAlso sData.EndsWith(".TXT") Then
                         ' The ALWAYSREAD- prefix is dropped to get the cache file name.
                         sData = sData.Replace("ALWAYSREAD-", "")
-                        Dim sPrev As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sData)
+                        Dim sPrev As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sData)
                         sFieldValue = oRow(0).ToString.Trim
                         sFieldValue = IncrementValue(sFieldValue, sPrev, False)
-                        pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sData, sFieldValue)
+                        pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sData, sFieldValue)
                     End If
                 Else
                     sParentJSON = oRow(1).ToString.Trim
@@ -119,7 +119,7 @@ Partial Public Class mDataEntry
 
         ' Each cache file named <class>-AUTOINC*.txt is passed as both arguments, so its number
         ' simply advances by one, e.g. "P10" becomes "P11".
-        Dim aoOtherAutoInc As String() = System.IO.Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder & "\CACHE", _sClass & "-AUTOINC*.txt")
+        Dim aoOtherAutoInc As String() = System.IO.Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder & "\Cache", _sClass & "-AUTOINC*.txt")
         For Each sFileinCache As String In aoOtherAutoInc
             sFieldValue = pelritoUtils.ReadCompleteFile(sFileinCache)
             Dim sExistingVal As String = pelritoUtils.ReadCompleteFile(sFileinCache)
@@ -161,22 +161,22 @@ Partial Public Class mDataEntry
                     If sData.EndsWith(".TXT") AndAlso Not sData.Contains("READ-") Then       'Internal or external file field
                         If sData.Contains("|") Then sData = pelritoUtils.getCSVField(1, sData, "|")
                         sData = sData.Replace("WRITE-", "")
-                        Dim sCacheFileName As String = pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sData
+                        Dim sCacheFileName As String = pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sData
                         If FileContentsDifferent(sCacheFileName, sFieldValue) AndAlso Not sData.Contains("-AUTOINC") Then pelritoUtils.WriteCompleteFile(sCacheFileName, sFieldValue)
                         ' For auto-increment fields the value goes to the file named without
                         ' "-AUTOINC"; the -AUTOINC file itself is advanced only by
                         ' IncrementAutoIncFields.
-                        If sData.Contains("-AUTOINC") Then pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sData.Replace("-AUTOINC", ""), sFieldValue)
+                        If sData.Contains("-AUTOINC") Then pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sData.Replace("-AUTOINC", ""), sFieldValue)
                     End If
                     If sData = "!JBC" Then       'Just before capture meta data
-                        Dim sSourceFile As String = pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & _sClass & "MissingFeatCount.TXT"
+                        Dim sSourceFile As String = pelritoUtils.GetMyDaldarixFolder & "\Cache\" & _sClass & "MissingFeatCount.TXT"
                         ' Only values starting with "X" are stored.
                         If sFieldValue.StartsWith("X") Then pelritoUtils.WriteCompleteFile(sSourceFile, sFieldValue)
                     End If
                     If sData = "!JFC" Then       'Just feature captured meta data
                         ' The target file is named after the field's FieldName.
                         Dim sTargetFile As String = pelritoUtils.ExtractJSONfield("FieldName", sParentJSON)
-                        Dim sSourceFile As String = pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sTargetFile & ".TXT"
+                        Dim sSourceFile As String = pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sTargetFile & ".TXT"
                         pelritoUtils.WriteCompleteFile(sSourceFile, sFieldValue)
                     End If
 
@@ -226,7 +226,7 @@ Partial Public Class mDataEntry
         InitializeComponent()
         Dim sSeperatorfilename As String = pelritoUtils.GetMyMobileResourcesFile("Separator.PNG")
         If File.Exists(sSeperatorfilename) Then
-            _bmpSeparator = New Bitmap(sSeperatorfilename)
+            _bmpSeparator = New Bitmap(sSeperatorfilename.Replace("\", "/"))
         End If
         ' Only one mode flag is set. PLOTBOX matches in any case, "Relocation" matches exactly,
         ' and COMPANY is checked only when neither workflow matches.
@@ -250,7 +250,7 @@ Partial Public Class mDataEntry
         If sNMEA = "" Then _bContainsLaserAttributes = False
         If bPushNow Then RefillLaserAttributes(sNMEA)
     End Sub
-    Private Sub TimerAutoAccept_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TimerAutoAccept_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerAutoAccept.Tick
         panelAutoAccepting.Visible = False
         ' Disabled before the event is raised so the save is requested once per countdown.
         TimerAutoAccept.Enabled = False
@@ -346,12 +346,12 @@ Partial Public Class mDataEntry
         Return iToppermost
     End Function
 
-    Private Sub myVScroll_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub myVScroll_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles myVScroll.ValueChanged
         lstDataEntry.TopmostRowIndex = FindVisibleRow(myVScroll.Value)
         lstDataEntry.Refresh()
     End Sub
 
-    Private Sub panelCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub panelCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblCancel.Click
         TimerAutoAccept.Enabled = False
         panelAutoAccepting.Visible = False
     End Sub
@@ -541,7 +541,7 @@ Partial Public Class mDataEntry
         ReturnToMainView()
     End Sub
 
-    Private Sub timerAutoAcceptNMEAList_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub timerAutoAcceptNMEAList_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerAutoAcceptNMEAList.Tick
         ' One-shot: it is disabled first so it fires once per SelectFromList.
         timerAutoAcceptNMEAList.Enabled = False
         ' The auto-accept countdown starts only when no mandatory field is empty; otherwise

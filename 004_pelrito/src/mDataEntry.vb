@@ -1,6 +1,6 @@
 Imports pelrito.utils
 Imports pelritoMaths
-Imports pelritoDataEngine
+Imports pelrito.pelritoDataEngine
 Imports System.IO
 Imports System.Drawing.Bitmap
 Imports System.Drawing.Color
@@ -617,7 +617,7 @@ Partial Public Class mDataEntry
 
     End Function
 
-    Private Sub mySIP_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mySIP_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mySIP.Click
     End Sub
 
     ''' <summary>

@@ -669,7 +669,7 @@ Partial Public Class mDataEntry
         ReCalcScrollBar()
     End Sub
 
-    Private Sub lstDataEntry_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lstDataEntry_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lstDataEntry.Click
 
         Dim oRow As Row
         Dim sValue As String
@@ -720,7 +720,7 @@ Partial Public Class mDataEntry
         Return pelritoUtils.isOdd(inumber)
     End Function
 
-    Private Sub lstDataEntry_CustomizeCell(ByVal sender As Object, ByVal e As Resco.Controls.SmartGrid.CustomizeCellEventArgs)
+    Private Sub lstDataEntry_CustomizeCell(ByVal sender As Object, ByVal e As Resco.Controls.SmartGrid.CustomizeCellEventArgs) Handles lstDataEntry.CustomizeCell
         Dim iRowCounter As Integer
         Dim irow As Integer
         Dim sText As String
@@ -751,12 +751,12 @@ Partial Public Class mDataEntry
                 ' the row text contains "/".
                 If lstDataEntry.Rows(iRowCounter - 1)(0).ToString.EndsWith(" Section") Then
                     If lstDataEntry.Rows(iRowCounter + 1).Height > 0 Then
-                        e.Cell.Image = New Bitmap(pelritoUtils.getAppPath() & "\Resources\SectionSeparatorOpen.PNG")
+                        e.Cell.Image = New Bitmap((pelritoUtils.getAppPath() & "\Resources\SectionSeparatorOpen.PNG").Replace("\", "/"))
                     Else
                         If lstDataEntry.Rows(e.Cell.RowIndex)(0).ToString.Contains("/") Then
-                            e.Cell.Image = New Bitmap(pelritoUtils.getAppPath() & "\Resources\SectionSeparator.PNG")
+                            e.Cell.Image = New Bitmap((pelritoUtils.getAppPath() & "\Resources\SectionSeparator.PNG").Replace("\", "/"))
                         Else
-                            e.Cell.Image = New Bitmap(pelritoUtils.getAppPath() & "\Resources\SectionSeparatorComplete.PNG")
+                            e.Cell.Image = New Bitmap((pelritoUtils.getAppPath() & "\Resources\SectionSeparatorComplete.PNG").Replace("\", "/"))
                         End If
                     End If
                 End If
@@ -842,7 +842,7 @@ Partial Public Class mDataEntry
 
     Private Function GetTopMostOverlay()
         Dim sThisLevel As String
-        sThisLevel = pelritoUtils.GetSetting("LEVEL1", pelritoUtils.GetMyDaldarixFolder() & "\K-OVERLAY.TXT", -1)
+        sThisLevel = pelritoUtils.GetSetting("LEVEL1", pelritoUtils.GetMyDaldarixFolder() & "\K-Overlay.txt", -1)
         ' Commas in the setting become "+".
         Return sThisLevel.Replace(",", "+")
     End Function
@@ -918,7 +918,7 @@ Partial Public Class mDataEntry
     Private Function GetJobBasedDefaultFeatureID() As String
         Dim sNextCount As String
 
-        sNextCount = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\CACHE\" & _sClass & "MissingFeatCount.TXT")
+        sNextCount = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\Cache\" & _sClass & "MissingFeatCount.TXT")
         If sNextCount = "" Then
             sNextCount = "X" & _sClass & "-1"
             Return sNextCount
@@ -954,7 +954,7 @@ Partial Public Class mDataEntry
         If sDefault.StartsWith("READ-") Then
             sDefault = sDefault.Replace("READ-", "")
         End If
-        sFullFile = pelritoUtils.GetMyDaldarixFolder() & "\CACHE\" & sDefault
+        sFullFile = pelritoUtils.GetMyDaldarixFolder() & "\Cache\" & sDefault
         If sDefault.StartsWith("TIMED-") Then
             If TimeExpireded(sFullFile) Then
                 File.Delete(sFullFile)
@@ -970,7 +970,7 @@ Partial Public Class mDataEntry
         ' Both prefixes are stripped so a write-only cache file can still be read.
         sDefault = sDefault.Replace("WRITE-", "")
         sDefault = sDefault.Replace("READ-", "")
-        sFullFile = pelritoUtils.GetMyDaldarixFolder() & "\CACHE\" & sDefault
+        sFullFile = pelritoUtils.GetMyDaldarixFolder() & "\Cache\" & sDefault
         r = pelritoUtils.ReadCompleteFile(sFullFile)
     End Sub
 

@@ -172,7 +172,7 @@ Public Class mMapView
     Private Sub LoadZoomBarImage()
         Dim sZoomBarFile As String = pelritoUtils.GetMyMobileResourcesFile("\ZoomBar.jpg")
         If System.IO.File.Exists(sZoomBarFile) Then
-            Dim oBMP As New System.Drawing.Bitmap(sZoomBarFile)
+            Dim oBMP As New System.Drawing.Bitmap(sZoomBarFile.Replace("\", "/"))
             ' The background is set before the image is assigned.
             Me.BackColor = oBMP.GetPixel(1, 1)
             picZoomBar.Image = oBMP
@@ -1018,12 +1018,12 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
             End If
             Dim sScaleBarFile As String = pelritoUtils.GetMyMobileResourcesFile("Scalebar.png")
             If System.IO.File.Exists(sScaleBarFile) Then
-                picScaleBar.Image = New System.Drawing.Bitmap(sScaleBarFile)
+                picScaleBar.Image = New System.Drawing.Bitmap(sScaleBarFile.Replace("\", "/"))
                 picScaleBar.Visible = True
             End If
             sScaleBarFile = pelritoUtils.GetMyMobileResourcesFile("GPSacc.png")
             If System.IO.File.Exists(sScaleBarFile) Then
-                picGPSAcc.Image = New System.Drawing.Bitmap(sScaleBarFile)
+                picGPSAcc.Image = New System.Drawing.Bitmap(sScaleBarFile.Replace("\", "/"))
                 picGPSAcc.Visible = True
             End If
 
@@ -1627,6 +1627,31 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
     End Sub
     Private Sub DrawFilledCircle(ByVal g As System.Drawing.Graphics, ByVal c As Color, ByVal pixPt As System.Drawing.Point, ByVal iDiamater As Integer)
         g.FillEllipse(New SolidBrush(c), CInt(pixPt.X - iDiamater / 2), CInt(pixPt.Y - iDiamater / 2), iDiamater, iDiamater)
+    End Sub
+    ''' <summary>
+    ''' An arrow turned by dArrowBrg (0 points up, the way of travel), or a bullseye on the target
+    ''' with the position as a blue dot; the outer ring is the course tolerance.
+    ''' </summary>
+    Private Sub picNav_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+        Dim g As System.Drawing.Graphics = e.Graphics
+        Dim cen As New System.Drawing.Point(picNav.Width \ 2, picNav.Height \ 2)
+        Dim r As Integer = Math.Min(cen.X, cen.Y) - 2
+        If _myNavigateInfo.bShowArrow Then
+            Dim ar() As Point = {New Point(0, -r), New Point(r * 0.6, -r * 0.2), New Point(r * 0.25, -r * 0.2), New Point(r * 0.25, r), _
+                                 New Point(-r * 0.25, r), New Point(-r * 0.25, -r * 0.2), New Point(-r * 0.6, -r * 0.2)}
+            RotateArrow(ar, _myNavigateInfo.dArrowBrg)
+            For i As Integer = 0 To ar.Length - 1
+                ar(i).Offset(cen.X, cen.Y)
+            Next
+            g.FillPolygon(New SolidBrush(Color.Red), ar)
+            g.DrawPolygon(New Pen(Color.Black), ar)
+        Else
+            DrawFilledCircle(g, Color.Red, cen, r * 2)
+            DrawFilledCircle(g, Color.White, cen, r * 4 \ 3)
+            DrawFilledCircle(g, Color.Red, cen, r * 2 \ 3)
+            Dim k As Double = r / _dCourseTol
+            DrawFilledCircle(g, Color.Blue, New Point(cen.X + _myNavigateInfo.dptRotatedDeltas.X * k, cen.Y - _myNavigateInfo.dptRotatedDeltas.Y * k), r \ 3)
+        End If
     End Sub
 
     Private Function GetNavDist(ByVal x1 As Double, ByVal y1 As Double, ByVal z1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal z2 As Double)

@@ -8,6 +8,13 @@ Public Class pelritoDataEngine
     ''' </summary>
     Public pelritoFeatureList As List(Of pelritoFeature)
 
+    ''' <summary>The values of pelritoFeature.iFeaturetype.</summary>
+    Public Enum eFeatureType
+        POINT = 1
+        POLYLINE = 2
+        POLYGON = 3
+    End Enum
+
     '''pelritoDataEngine.pelritoFeature'''''''''''''''''''''''''''''''''''''''''''''''''''''
     Public Class pelritoFeature
         Public iFeaturetype As Integer ' 1=Point, 2=Line, 3 = Poly

@@ -653,7 +653,7 @@ Public Class pelritoMapEngine
       If System.IO.File.Exists(FilePath) = False Then
         Return False
       Else
-        BMPcache = New Bitmap(FilePath)
+        BMPcache = New Bitmap(FilePath.Replace("\", "/"))
         iNoSymb = iSymbolNum
         ' Half the bitmap diagonal. Example: width 20 gives sqrt(800)/2 = 14.1, so 14 before
         ' pixels().
@@ -1199,8 +1199,8 @@ Public Class pelritoMapEngine
     pelritoMaths.BrgDistCalc2D(dR1.X, dR1.Y, dBrg, dLen * 1.8, dR2.X, dR2.Y)
     pelritoMaths.BrgDistCalc2D(dR2.X, dR2.Y, dBrg - (Math.PI / 2), dLen, dR3.X, dR3.Y)
     pelritoMaths.BrgDistCalc2D(dR2.X, dR2.Y, dBrg + (Math.PI / 2), dLen, dR4.X, dR4.Y)
-    gBuffer.DrawLine(New Pen(c, 3), pixX, pixY, dR3.X, 0 - dR3.Y)
-    gBuffer.DrawLine(New Pen(c, 3), pixX, pixY, dR4.X, 0 - dR4.Y)
+    gBuffer.DrawLine(New Pen(c, 3), pixX, pixY, CSng(dR3.X), CSng(0 - dR3.Y))
+    gBuffer.DrawLine(New Pen(c, 3), pixX, pixY, CSng(dR4.X), CSng(0 - dR4.Y))
   End Sub
 
   Private Sub DrawMapPolyLine(ByVal gBuffer As Graphics, ByVal f As pelritoDataEngine.pelritoFeature, ByVal bHighlight As Boolean, ByVal bPolygon As Boolean)
@@ -1610,7 +1610,7 @@ Public Class pelritoMapEngine
                 _bmp.Dispose()
                 _bmp = Nothing
               End If
-              _bmp = New Bitmap(sJPG)
+              _bmp = New Bitmap(sJPG.Replace("\", "/"))
               _sTileLoaded = sJPG
             End If
 
@@ -1912,6 +1912,43 @@ Public Class pelritoMapEngine
     RaiseEvent Refresh()
   End Sub
 
+
+  ''' <summary>
+  ''' Pen down: no drag yet. A press within 20 px of the left edge starts a swipe watch.
+  ''' </summary>
+  Public Sub MouseDown(ByVal X As Integer, ByVal Y As Integer)
+    _pixPenDown = New Point(X, Y)
+    _pixPenCurrent = _pixPenDown
+    _Dragging = False
+    _bSelectWindow = False
+    _bLookoutForSwipe = X < pelritoUtils.pixels(20)
+  End Sub
+
+  ''' <summary>
+  ''' A move over 5 px from the pen-down point with a button held starts a drag, a select window
+  ''' when Shift is held. DrawMap draws nothing while dragging, so the drag is drawn here: a window
+  ''' as a box over the buffer, a pan as the buffer shifted with the pen.
+  ''' </summary>
+  Public Sub MouseMove(ByVal X As Integer, ByVal Y As Integer, ByVal Button As MouseButtons, ByVal g As Graphics)
+    If Button = MouseButtons.None Or bEnable = False Then Exit Sub
+    _pixPenCurrent = New Point(X, Y)
+    If Not _Dragging Then
+      If Math.Abs(X - _pixPenDown.X) <= pelritoUtils.pixels(5) And Math.Abs(Y - _pixPenDown.Y) <= pelritoUtils.pixels(5) Then Exit Sub
+      _Dragging = True
+      _bSelectWindow = (Control.ModifierKeys And Keys.Shift) = Keys.Shift
+    End If
+    Dim r As New Rectangle(0, 0, _bmpBuffer.Width, _bmpBuffer.Height)
+    If _bZoomWindow Or _bSelectWindow Then
+      g.DrawImage(_bmpBuffer, r, r, GraphicsUnit.Pixel)
+      g.DrawRectangle(New Pen(pelritoUtils.GetHeroColor, 2), mkGoodRectangle(_pixPenDown, _pixPenCurrent))
+    Else
+      Dim dx As Integer = X - _pixPenDown.X
+      Dim dy As Integer = Y - _pixPenDown.Y
+      g.DrawImage(_bmpBuffer, New Rectangle(dx, dy, r.Width, r.Height), r, GraphicsUnit.Pixel)
+      g.FillRectangle(Brushes.White, If(dx > 0, 0, r.Width + dx), 0, Math.Abs(dx), r.Height)
+      g.FillRectangle(Brushes.White, 0, If(dy > 0, 0, r.Height + dy), r.Width, Math.Abs(dy))
+    End If
+  End Sub
 
   Public Sub MouseUp(ByVal X As Integer, ByVal Y As Integer)
 

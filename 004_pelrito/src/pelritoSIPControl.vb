@@ -1969,15 +1969,15 @@ Public Class pelritoSIPControl
         If iMode = 0 Then
             picKeyboard.Image = Nothing
 
-            picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("ABC.png"))
+            picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("ABC.png").Replace("\", "/"))
         Else
             If _iShift = 0 Then
                 picKeyboard.Image = Nothing
 
-                picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("123.png"))
+                picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("123.png").Replace("\", "/"))
             Else
                 picKeyboard.Image = Nothing
-                picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("SYM.png"))
+                picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("SYM.png").Replace("\", "/"))
             End If
         End If
         picKeyboard.Refresh()

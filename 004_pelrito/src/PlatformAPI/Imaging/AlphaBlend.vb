@@ -26,10 +26,21 @@ Namespace PlatformAPI.Imaging
                 blend.AlphaFormat = 0
                 ' Source and destination sizes match, so the image is copied one-to-one without
                 ' stretching.
-                DrawingAPI.AlphaBlend(hDC, x, y, image.Width, image.Height, hMemDC, 0, 0, image.Width, image.Height, blend)
+                Dim bNoNative As Boolean = False
+                Try
+                    DrawingAPI.AlphaBlend(hDC, x, y, image.Width, image.Height, hMemDC, 0, 0, image.Width, image.Height, blend)
+                Catch ex As Exception
+                    bNoNative = True
+                End Try
                 ' Both device contexts must be released before End Using disposes memoryGraphics.
                 gx.ReleaseHdc(hDC)
                 memoryGraphics.ReleaseHdc(hMemDC)
+                ' Without coredll the same constant alpha is applied through a colour matrix.
+                If bNoNative Then
+                    Dim ia As New ImageAttributes()
+                    ia.SetColorMatrix(New ColorMatrix() With {.Matrix33 = transp / 255.0F})
+                    gx.DrawImage(image, New Rectangle(x, y, image.Width, image.Height), 0, 0, image.Width, image.Height, GraphicsUnit.Pixel, ia)
+                End If
             End Using
         End Sub 'DrawAlpha
 
