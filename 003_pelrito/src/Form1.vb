@@ -27,9 +27,9 @@ Public Class Form1
     End Sub
 
     Private Sub RunPostInstall()
-        Dim sPath As String = pelritoUtils.GetMyDaldarixFolder & "\k-config.txt"
+        Dim sPath As String = pelritoUtils.GetMyDaldarixFolder & "\K-Config.txt"
         If Not System.IO.File.Exists(sPath) Then
-            pelritoUtils.CopyFile(pelritoUtils.getAppPath & "\install\k-config.txt", sPath)
+            pelritoUtils.CopyFile(pelritoUtils.getAppPath & "\install\K-Config.txt", sPath)
         End If
     End Sub
 
@@ -47,7 +47,7 @@ Public Class Form1
 
 
         If System.IO.File.Exists(sImage) Then
-            picSplash.Image = New Bitmap(sImage)
+            picSplash.Image = New Bitmap(sImage.Replace("\", "/"))
         End If
         If pelritoUtils.GetConfigSetting("LONEWORKER") = "Active" Then
             Dim sLoneWorkerBackgroundApp As String = pelritoUtils.getAppPath & "\pelritoLoneWorkerBackground.exe"
@@ -73,7 +73,7 @@ Public Class Form1
     End Sub
 
     Private Sub CheckForAlert()
-        Dim sActivation As String = pelritoUtils.GetMyDaldarixFolder() & "\cache\alert.act"
+        Dim sActivation As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.act"
         If System.IO.File.Exists(sActivation) Then
             Dim sLoneWorkerAlertApp As String = pelritoUtils.getAppPath & "\torreNia.exe"
             If System.IO.File.Exists(sLoneWorkerAlertApp) Then

@@ -560,7 +560,7 @@ Partial Public Class frmMain
 
             Dim sfImg As String = pelritoUtils.GetMyMobileResourcesFile("\MsgAlert.png")
             If System.IO.File.Exists(sfImg) Then
-                Me.picAlert.Image = New Bitmap(sfImg)
+                Me.picAlert.Image = New Bitmap(sfImg.Replace("\", "/"))
             End If
 
             ' When an update is being handled, login and post-login steps are skipped.

@@ -222,7 +222,7 @@ Partial Public Class frmMain
 
         Dim sPath As String = pelrito.GetMyMobileResourcesFile("\MsgAlert.png")
         If File.Exists(sPath) Then
-            Me.picAlert.Image = New Bitmap(sPath)
+            Me.picAlert.Image = New Bitmap(sPath.Replace("\", "/"))
         End If
 
         Me.panelLogin.Dock = DockStyle.Fill
@@ -317,7 +317,7 @@ Partial Public Class frmMain
         Me.pictureBackground.Height = Me.Height
         Me.pictureBackground.Left = Me.myMenu.Left
         Me.pictureBackground.Width = Me.myMenu.Right
-        Me.pictureBackground.Image = New Bitmap(sPath)
+        Me.pictureBackground.Image = New Bitmap(sPath.Replace("\", "/"))
         Me.pictureBackground.Visible = True
     End Sub
 
@@ -531,7 +531,7 @@ Partial Public Class frmMain
         Me.myDataEntry.BringToFront()
         Me.myDataEntry.Visible = True
         Dim sCID As String
-        sCID = ReadCompleteFile(GetMyDaldarixFolder() & "\K-config.txt")
+        sCID = ReadCompleteFile(GetMyDaldarixFolder() & "\K-Config.txt")
         myDataEntry.LoadDataEntryGrid(True, "Settings", "", "", sCID)
 
         If bAllowCancel Then

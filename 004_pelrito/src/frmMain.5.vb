@@ -661,7 +661,7 @@ Partial Public Class frmMain
     Private Function UndoParentFlags() As Boolean
         Dim sLastInspectionFOID As String = ""
         Dim sPath As String
-        sPath = GetMyDaldarixFolder() & "\CACHE\LastParentID.TXT"
+        sPath = GetMyDaldarixFolder() & "\Cache\LastParentID.TXT"
         If System.IO.File.Exists(sPath) = False Then Return False
         sLastInspectionFOID = pelritoUtils.ReadCompleteFile(sPath)
         ' Inspect1 on the parent FOID stored in LastParentID.TXT is set back to "No".

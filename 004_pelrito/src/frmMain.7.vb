@@ -80,7 +80,7 @@ Partial Public Class frmMain
             sDefKey = pelritoUtils.getCSVField(0, sDefVals, "=")
             sDefVals = pelritoUtils.getCSVField(1, sDefVals, "=")
             If sDefKey.IndexOfAny(New Char() {Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar, Path.VolumeSeparatorChar}) >= 0 Then Continue For
-            sFile = GetMyDaldarixFolder() & "\CACHE\" & sDefKey & ".TXT"
+            sFile = GetMyDaldarixFolder() & "\Cache\" & sDefKey & ".TXT"
             pelritoUtils.WriteCompleteFile(sFile, sDefVals)
         Next
     End Sub
@@ -521,7 +521,7 @@ Partial Public Class frmMain
     Private Sub DisplayFilterMenu()
 
         Dim sFilters As String = "Show all,Hide updated,Single feature,Attribute"
-        Dim sPlotNo As String = ReadCompleteFile(GetMyDaldarixFolder() & "\CACHE\PlotNo.txt")
+        Dim sPlotNo As String = ReadCompleteFile(GetMyDaldarixFolder() & "\Cache\PlotNo.txt")
         If sPlotNo <> "" Then sFilters &= ",Plot " & sPlotNo & " Inventory"
         Dim [iN] As Integer = myPopup.askQuestion("Select filter type?", sFilters)
         Dim sFilter As String = getCSVField([iN] - 1, sFilters, ",")

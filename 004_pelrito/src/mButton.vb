@@ -64,7 +64,7 @@ Public Class mButton
             sImagePath = pelritoUtils.GetMyMobileResourcesFile(sMenuItem & ".BMP")
         End If
         If IO.File.Exists(sImagePath) Then
-            Dim bmp As New Bitmap(sImagePath)
+            Dim bmp As New Bitmap(sImagePath.Replace("\", "/"))
             Me.BackColor = bmp.GetPixel(0, 0)
             picBtn.BackColor = Me.BackColor
             picBtn.Image = bmp

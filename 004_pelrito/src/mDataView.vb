@@ -605,8 +605,8 @@ Public Class mDataView
         Dim calcSummary As New List(Of InventorySummary)
 
         Dim iMaxRecordsPerSpecies As Integer = 4
-        Dim sPlotNo As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\CACHE\PlotNo.txt")
-        Dim sStrPlotSize As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\CACHE\PlotSize.txt")
+        Dim sPlotNo As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\Cache\PlotNo.txt")
+        Dim sStrPlotSize As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\Cache\PlotSize.txt")
         ' Up to 4 trees per species, or 2 when the cached plot size is below 0.03.
         If pelritoUtils.ToDouble(sStrPlotSize) < 0.03 Then iMaxRecordsPerSpecies = 2
 

@@ -288,7 +288,7 @@ Public Class mMapView
         StoreConstructionLaserLine(pt0, newPT, sConstructionJSON, "LaserOffset")
     End Sub
     Private Function OverlayOn(ByVal sMappingFolder As String, ByVal sWMSName As String) As Boolean
-        Dim sOverlayFile As String = pelritoUtils.GetMyDaldarixFolder() & "\k-Overlay.txt"
+        Dim sOverlayFile As String = pelritoUtils.GetMyDaldarixFolder() & "\K-Overlay.txt"
         ' Only odd levels are checked: LEVEL1, LEVEL3 ... LEVEL11. The match is a case-insensitive
         ' substring, so one alias contained in another also matches.
         For iLayers As Integer = 0 To 10 Step 2
@@ -930,7 +930,7 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
         If Not System.IO.Directory.Exists(sWMSFolder) Then Exit Sub
         Dim stxtFiles() As String = System.IO.Directory.GetFiles(sWMSFolder, "*.TXT")
         If stxtFiles.Length < 1 Then Exit Sub
-        Dim sOLFile As String = pelritoUtils.GetMyDaldarixFolder() & "\k-Overlay.TXT"
+        Dim sOLFile As String = pelritoUtils.GetMyDaldarixFolder() & "\K-Overlay.txt"
         Dim sActiveOverlays As String = pelritoUtils.GetSetting("LEVEL" & iMapLevel.ToString, sOLFile)
         For Each s As String In stxtFiles
             Dim sLayer As String = System.IO.Path.GetFileNameWithoutExtension(s)

@@ -611,7 +611,7 @@ Public Class mMenu
         pictureBackground.Height = Me.Height
         pictureBackground.Left = 0
         pictureBackground.Width = Me.Width
-        pictureBackground.Image = New Bitmap(sLogo)
+        pictureBackground.Image = New Bitmap(sLogo.Replace("\", "/"))
         pictureBackground.Top = mButton1.GetRowPixel(5)
         If pelritoUtils.isELTARELMobile() And pelritoUtils.isPC() Then pictureBackground.Top = mButton1.GetRowPixel(4)
         pictureBackground.Left = mButton1.GetColPixel(0)

@@ -1337,7 +1337,7 @@ Public Class pelritoMapEngine
     Dim ptTR As pelritoMaths.dPT = p2m(New Point(_bmpCen.X * 2, _bmpCen.Y * 2))
 
     Dim f As pelritoDataEngine.pelritoFeature
-    Dim sCaches As String = pelrito.pelritoUtils.GetMyDaldarixFolder & "\CACHE\BUFFER.TXT"
+    Dim sCaches As String = pelrito.pelritoUtils.GetMyDaldarixFolder & "\Cache\BUFFER.TXT"
     ' The buffer width is re-read from CACHE\BUFFER.TXT on every redraw, so a change takes effect
     ' on the next draw.
     _dCurrentBufferZone = pelrito.pelritoUtils.ToDouble(pelrito.pelritoUtils.ReadCompleteFile(sCaches))

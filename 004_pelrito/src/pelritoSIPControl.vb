@@ -1273,7 +1273,7 @@ Public Class pelritoSIPControl
     ''' Appends one value per call. AppendLearningEntries reads the file back.
     ''' </summary>
     Private Sub AppendLearningListEntry(ByVal sField As String, ByVal sNewValue As String)
-        Dim sFile As String = pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sField & "Extra.TXT"
+        Dim sFile As String = pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sField & "Extra.TXT"
         pelritoUtils.AppendToFile(sFile, sNewValue)
 
     End Sub
@@ -1285,7 +1285,7 @@ Public Class pelritoSIPControl
     ''' </summary>
     Private Sub AppendLearningEntries(ByVal sField As String, ByRef sList As String)
         Dim sFile As String, sData As String
-        sFile = pelritoUtils.GetMyDaldarixFolder & "\CACHE\" & sField & "Extra.TXT"
+        sFile = pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sField & "Extra.TXT"
         If Not System.IO.File.Exists(sFile) Then Exit Sub
 
         sData = pelritoUtils.ReadCompleteFile(sFile)

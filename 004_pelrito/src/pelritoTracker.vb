@@ -20,7 +20,12 @@ Namespace Global.pelritoTracker
         Private _sServer As String = ""
         Private ReadOnly _queue As New Queue(Of String)
         Private _bSending As Boolean = False
-        Private ReadOnly _context As SynchronizationContext = SynchronizationContext.Current
+        ' Made on the thread that creates the Tracker (the forms' thread); answers are raised there.
+        Private ReadOnly _invoker As New Control
+
+        Public Sub New()
+            _invoker.CreateControl()
+        End Sub
 
         Public Sub SetServer(ByVal sURL As String)
             _sServer = sURL.TrimEnd("/"c)
@@ -62,11 +67,7 @@ Namespace Global.pelritoTracker
                 End SyncLock
                 Dim args As New QueueChangedEventArgs
                 args.sStatus = sAnswer
-                If _context Is Nothing Then
-                    RaiseEvent QueueChanged(Me, args)
-                Else
-                    _context.Post(Sub(o) RaiseEvent QueueChanged(Me, args), Nothing)
-                End If
+                _invoker.BeginInvoke(New MethodInvoker(Sub() RaiseEvent QueueChanged(Me, args)))
             Loop
         End Sub
     End Class

@@ -1,0 +1,110 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Linq
+
+' Runs the programs' own forms as their users start them, in a Daldarix folder under the test
+' run's HOME, answering the popups and message boxes that a user would answer.
+Public Module TestHost
+    Private ReadOnly _answers As New Queue(Of Integer)
+    Private ReadOnly _sipAnswers As New Queue(Of String)
+    Private _timer As Timer
+    Public ReadOnly Messages As New List(Of String)
+
+    ' A new Daldarix folder holding the installed configuration with the given KEY=value changes.
+    Public Sub FreshConfig(ParamArray settings() As String)
+        Dim sDal As String = pelritoUtils.GetMyDaldarixFolder()
+        If Directory.Exists(sDal) Then Directory.Delete(sDal, True)
+        Directory.CreateDirectory(sDal)
+        For Each s As String In {"Validated.txt", "NewMessages.txt", "SyncFinished.mrk", "PowerDown.mrk"}
+            File.Delete(pelritoUtils.GetTempFolder() & "\" & s)
+        Next
+        pelritoUtils.EnsurePostInstallationFilesInPlace()
+        For Each s As String In settings
+            pelritoUtils.SetConfigSetting(s.Substring(0, s.IndexOf("=")), s.Substring(s.IndexOf("=") + 1))
+        Next
+        _answers.Clear()
+        _sipAnswers.Clear()
+        Messages.Clear()
+    End Sub
+
+    ' Shows frmMain and waits until its start-up has run (the menu is shown) or the form closed.
+    Public Function StartMain() As frmMain
+        Dim f As New frmMain()
+        f.Show()
+        WaitFor(Function() f.IsDisposed OrElse (f.myMenu.Visible AndAlso Not CBool(GetField(f, "_bFirstTime"))), 15)
+        Pump(0.5)
+        Return f
+    End Function
+
+    ' The menu command a tile, popup option or key would send.
+    Public Sub Menu(f As frmMain, sCmd As String)
+        Invoke(f, "myMenu_eMenuSelect", sCmd)
+    End Sub
+
+    Public Function Invoke(o As Object, sName As String, ParamArray args() As Object) As Object
+        Return o.GetType().GetMethod(sName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).Invoke(o, args)
+    End Function
+
+    Public Function GetField(o As Object, sName As String) As Object
+        Return o.GetType().GetField(sName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(o)
+    End Function
+
+    Public Sub SetField(o As Object, sName As String, v As Object)
+        o.GetType().GetField(sName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(o, v)
+    End Sub
+
+    Public Sub Pump(dSecs As Double)
+        pelritoUtils.pauseForSecs(dSecs)
+    End Sub
+
+    Public Function WaitFor(test As Func(Of Boolean), dSecs As Double) As Boolean
+        Dim t As Date = Date.Now
+        Do Until test()
+            If Date.Now.Subtract(t).TotalSeconds > dSecs Then Return False
+            pelritoUtils.pauseForMilliSecs(50)
+        Loop
+        Return True
+    End Function
+
+    ' The commands of the tiles the menu shows.
+    Public Function Tiles(f As frmMain) As List(Of String)
+        Return f.myMenu.Controls.OfType(Of mButton)().Where(Function(b) b.Visible).Select(Function(b) CStr(GetField(b, "_sCmd"))).ToList()
+    End Function
+
+    ' Queues what a user types into the next prompts of the data entry's QuickSIP.
+    Public Sub AnswerSIP(ParamArray texts() As String)
+        For Each s As String In texts
+            _sipAnswers.Enqueue(s)
+        Next
+        Answer()
+    End Sub
+
+    ' Queues the 1-based choices for the next questions of any open mPopup; message boxes are
+    ' closed and their text kept in Messages.
+    Public Sub Answer(ParamArray choices() As Integer)
+        For Each i As Integer In choices
+            _answers.Enqueue(i)
+        Next
+        If _timer IsNot Nothing Then Return
+        _timer = New Timer With {.Interval = 100}
+        AddHandler _timer.Tick, AddressOf AnswerTick
+        _timer.Start()
+    End Sub
+
+    Private Sub AnswerTick(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms
+            If f.GetType().Name = "MessageBoxForm" Then
+                Messages.Add(CStr(GetField(f, "msgbox_text")))
+                f.Close()
+                Return
+            End If
+            Dim m As frmMain = TryCast(f, frmMain)
+            If m IsNot Nothing AndAlso _answers.Count > 0 AndAlso CInt(GetField(m.myPopup, "_mResponce")) = -999 Then
+                SetField(m.myPopup, "_mResponce", _answers.Dequeue())
+            End If
+            If m IsNot Nothing AndAlso _sipAnswers.Count > 0 AndAlso CStr(GetField(m.myDataEntry, "_sQuickSIPreturn")) = "PAUSE" Then
+                SetField(m.myDataEntry, "_sQuickSIPreturn", _sipAnswers.Dequeue())
+            End If
+        Next
+    End Sub
+End Module
