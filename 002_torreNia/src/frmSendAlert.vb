@@ -17,10 +17,10 @@ Public Class frmSendAlert
 
         Dim sActPath As String = ""
 
-        sActPath = pelritoUtils.GetMyDaldarixFolder & "\cache\alert.act"
+        sActPath = pelritoUtils.GetMyDaldarixFolder & "\Cache\alert.act"
         If System.IO.File.Exists(sActPath) Then System.IO.File.Delete(sActPath)
 
-        sActPath = pelritoUtils.GetMyDaldarixFolder & "\cache\alert.cnt"
+        sActPath = pelritoUtils.GetMyDaldarixFolder & "\Cache\alert.cnt"
         If System.IO.File.Exists(sActPath) Then System.IO.File.Delete(sActPath)
 
         Me.TimerRepeatSend.Enabled = False

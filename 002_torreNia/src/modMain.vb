@@ -44,8 +44,8 @@ Module modMain
 
     Public Sub main()
 
-        Dim sAlertPath As String = pelritoUtils.GetMyDaldarixFolder() & "\cache\alert.act"
-        Dim sCountPath As String = pelritoUtils.GetMyDaldarixFolder() & "\cache\alert.cnt"
+        Dim sAlertPath As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.act"
+        Dim sCountPath As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.cnt"
         ' Resends the stored message, so the original time and position are kept.
         If IO.File.Exists(sAlertPath) Then
             Dim sAlertMsg As String = pelritoUtils.ReadCompleteFile(sAlertPath)
@@ -69,7 +69,7 @@ Module modMain
             End If
         End If
         pelritoUtils.PlaySoundFile("GoodGPS.WAV")
-        pelritoUtils.AppendToFile(sCountPath, Now.ToString)
+        pelritoUtils.AppendToFile(sCountPath, pelritoUtils.StandardDate(Now, True))
 
     End Sub
 End Module

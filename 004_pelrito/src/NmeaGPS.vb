@@ -176,7 +176,7 @@ Public Class NmeaGPS
 
 #Region " Sentences "
 
-    Public Shared Function NMEAChecksum(ByVal sBody As String) As String
+    Private Shared Function NMEAChecksum(ByVal sBody As String) As String
         Dim cs As Integer = 0
         For Each c As Char In sBody
             cs = cs Xor AscW(c)

@@ -112,6 +112,7 @@ Public Class mMapView
         If _bAllowDoubleClick Then mEngine.MouseDblClick()
     End Sub
     Private Sub picCanvas_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picCanvas.MouseDown
+        Me.Focus()
         mEngine.MouseDown(e.X, e.Y)
     End Sub
     Private Sub picCanvas_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picCanvas.MouseMove
@@ -136,6 +137,10 @@ Public Class mMapView
     End Sub
 
 
+    ' The arrow keys pan the map, so they reach KeyDown instead of moving the focus.
+    Private Sub mMapView_PreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles MyBase.PreviewKeyDown
+        e.IsInputKey = True
+    End Sub
     Private Sub FullMapRedraw()
         mEngine.DrawMapOnBuffer()
         picCanvas.Refresh()

@@ -7,6 +7,8 @@ Public Class mPopup
     ''' </summary>
     Private Function WaitForAnswer() As Integer
         _mResponce = -999
+        ' The tap that asked still holds the mouse capture; taking and letting it go frees the answer buttons.
+        Me.Capture = True : Me.Capture = False
         Do
             pauseForSecs(0.1)
         Loop While _mResponce = -999
