@@ -10,8 +10,13 @@ Public Module TestHost
     Private _timer As Timer
     Public ReadOnly Messages As New List(Of String)
 
-    ' A new Daldarix folder holding the installed configuration with the given KEY=value changes.
+    ' Closes the forms an earlier test left open; a new Daldarix folder holding the installed
+    ' configuration with the given KEY=value changes.
     Public Sub FreshConfig(ParamArray settings() As String)
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            StopTimers(f)
+            f.Dispose()
+        Next
         Dim sDal As String = pelritoUtils.GetMyDaldarixFolder()
         If Directory.Exists(sDal) Then Directory.Delete(sDal, True)
         Directory.CreateDirectory(sDal)
@@ -25,6 +30,15 @@ Public Module TestHost
         _answers.Clear()
         _sipAnswers.Clear()
         Messages.Clear()
+    End Sub
+
+    Private Sub StopTimers(c As Control)
+        For Each fi As FieldInfo In c.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+            If fi.FieldType Is GetType(Timer) AndAlso fi.GetValue(c) IsNot Nothing Then CType(fi.GetValue(c), Timer).Enabled = False
+        Next
+        For Each k As Control In c.Controls
+            StopTimers(k)
+        Next
     End Sub
 
     ' Shows frmMain and waits until its start-up has run (the menu is shown) or the form closed.

@@ -36,6 +36,7 @@ Public Class NmeaGPS
 
     Public Sub New()
         ResizeRedraw = True
+        BackColor = Color.White : ForeColor = Color.Black
     End Sub
 
     Public Sub SetDriver(ByVal sDriver As String)
@@ -129,8 +130,9 @@ Public Class NmeaGPS
             sp.Open()
             Return sp.BaseStream
         Catch ex As IOException When File.Exists(sPort)
-            ' Mono sets DTR with an ioctl that a pseudo-terminal refuses: read the device itself.
-            Return New FileStream(sPort, FileMode.Open, FileAccess.ReadWrite)
+            ' Mono sets DTR with an ioctl that a pseudo-terminal refuses: read the device itself,
+            ' unbuffered, so a read still waiting when the port is closed keeps what it gets.
+            Return New FileStream(sPort, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
         End Try
     End Function
 
@@ -150,8 +152,10 @@ Public Class NmeaGPS
             Catch
                 Exit Do
             End Try
-            If n = 0 OrElse Not p.CanRead Then Exit Do
+            ' A port closed to be reopened (StopLaser then StartLaser) still hands on what it read.
+            If n = 0 OrElse IsDisposed Then Exit Do
             TakeBytes(buf, n, sb, bLaser)
+            If Not p.CanRead Then Exit Do
         Loop
     End Sub
 

@@ -92,6 +92,7 @@ Partial Public Class frmMain
         Dim sJobHeader As String = pelritoDataEngine.GetJobHeader()
         myJobManager.FinishJob(sOldJobName, True)
         pelritoDataEngine.SelectJob(System.IO.Path.GetFileNameWithoutExtension(sNewJob), sJobHeader)
+        _myDataEngine.LoadCurrentJob() : myDataView.SetOutOfDateFlag()
         GPSkmtStartLogging(pelritoDataEngine.LoggingRequired())
     End Sub
 #End Region
@@ -240,7 +241,7 @@ Partial Public Class frmMain
     Private Sub ClearOldBackedupFiles()
         ' On a PC, a path without a drive letter is rooted on c:. The field itself is changed, so
         ' the prefix is added once.
-        If pelritoUtils.isPC And Not _sBackupCard.Contains(":") Then _sBackupCard = "c:" & _sBackupCard
+        If pelritoUtils.isPC And Not _sBackupCard.Contains(":") And Path.VolumeSeparatorChar = ":"c Then _sBackupCard = "c:" & _sBackupCard
         Dim sBackupFolder As String = _sBackupCard & "\Backup"
         If Directory.Exists(sBackupFolder) = False Then Return
         ShowPopUpInfo("Clearing Backup Folder")

@@ -30,6 +30,7 @@ Partial Class mDriveLines
         Me.lstInstructions.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
                     Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
+        Me.lstInstructions.BackColor = System.Drawing.SystemColors.Window
         Me.lstInstructions.Font = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
         Me.lstInstructions.Location = New System.Drawing.Point(14, 13)
         Me.lstInstructions.Name = "lstInstructions"

@@ -620,7 +620,7 @@ Public Class mJobManager
         sJobsFolder = pelritoUtils.GetMyJobDataFolder
         Dim sJobPrefix As String = GenRandomJobSuffix()
         Dim sNewJobfullPath As String
-        sNewJobfullPath = sJobsFolder & "\" & sNewJobname & "\" & sNewJobname & "~" & sJobPrefix & ".JFL"
+        sNewJobfullPath = sJobsFolder & "\" & sNewJobname & "~" & sJobPrefix & "\" & sNewJobname & "~" & sJobPrefix & ".JFL"
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sNewJobfullPath))
         CopyFileHeader(sJobToDuplicate, sNewJobfullPath)
         lstJobView.Rows.Clear()

@@ -417,10 +417,10 @@ Public Class pelritoDataEngine
                 If Not sClass = "" And Not sFOID = "" And Not sGEOM = "" Then
                     AddNewFeature(sClass, sFOID, sGEOM, sSTYLE, iPREV)
                 End If
-                ' Offsets assume one byte per character and a CR LF pair after every line, e.g. a
+                ' Offsets assume one byte per character and a line break (CR LF on the device) after every line, e.g. a
                 ' 40-character line moves the next offset by 42. The header line is counted too,
                 ' even though it is not loaded.
-                iPREV += line.Length + 2
+                iPREV += line.Length + Environment.NewLine.Length
             Loop
             sr.Close()
         End If
@@ -502,7 +502,7 @@ Public Class pelritoDataEngine
             Else
                 swBAk.WriteLine(sLine)
             End If
-            fpos += sLine.Length + 2
+            fpos += sLine.Length + Environment.NewLine.Length
 
 
         Loop
@@ -725,6 +725,8 @@ Public Class pelritoDataEngine
             Dim sNewStyle As String = GetFeatureStyling(sClass)
             sFULLDATA = pelritoUtils.ReplaceJSONfield("_STYLE", sNewStyle, sFULLDATA)
         End If
+        ' Bare attributes as in SetNewLocation: AppendToJob writes the braces, _CLASS, _FOID and _GEOM.
+        sFULLDATA = pelritoUtils.RemoveJSONfield("_FOID", pelritoUtils.RemoveJSONfield("_CLASS", pelritoUtils.RemoveJSONfield("_GEOM", sFULLDATA.Substring(1, sFULLDATA.Length - 3))))
 
         Dim bKay As Integer = StoreUpdatedFeature(f.sCLASS, sFOID, sGeom, sFULLDATA)
 
