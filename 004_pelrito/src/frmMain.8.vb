@@ -76,7 +76,7 @@ Partial Public Class frmMain
         Dim sGUID As String = ""
         Dim sJSON As String = ""
 
-        Me.myDataEntry.GetUpdatedDataGrid(bNewForm, sFOID, sCLASS, sGUID, sJSON, True)
+        Me.myDataEntry.GetUpdatedDataGrid(bNewForm, sCLASS, sFOID, sGUID, sJSON, True)
 
         Dim sFeatureName As String = pelritoUtils.ExtractJSONfield("TASK", sJSON)
 

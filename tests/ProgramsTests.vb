@@ -1,0 +1,34 @@
+Imports System.IO
+
+' Outside programs that a job starts and waits on (J22), from k-mobile's side.
+Public Class ProgramsTests
+
+    ' View PDF: the viewer is told the class's PDF folder and what it reports read goes into
+    ' the "PDF QA" field.
+    <Fact>
+    Public Sub ViewPdfFillsQaField()
+        FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "PDFVIEW=Active", "SCHEMA=Inspect")
+        pelritoUtils.WriteCompleteFile(pelritoUtils.GetFormFilePath("Inspect"), "{FeatureType:""None""}," & vbCrLf &
+            "{FieldName:""PDF QA"",FieldDesc:""PDF QA"",FieldType:""Text"",FieldLength:""200""}," & vbCrLf)
+        Dim sStore As String = pelritoUtils.GetMyDaldarixFolder() & "\PDFStore\Inspect"
+        pelritoUtils.WriteCompleteFile(sStore & "\Manual.txt", "Page one")
+        Answer()
+        Dim f As frmMain = StartMain()
+        Menu(f, "DoRecord Inspect")
+        Assert.Equal("New Inspect", f.Text)
+        Assert.Contains("QuickSwitch", Tiles(f))
+        Menu(f, "View PDF")
+        Assert.Equal(sStore, pelritoUtils.ReadCompleteFile(pelritoUtils.GetTempFolder() & "\PDFinstruction.txt"))
+        Dim p As Process = Process.Start("pkill", "-f " & pelritoUtils.getAppPath().Replace("\", "/") & "/pelritoPDFviewer.exe")
+        p.WaitForExit()
+        Assert.Equal(0, p.ExitCode)
+
+        pelritoUtils.WriteCompleteFile(pelritoUtils.GetTempFolder() & "\PDFread.txt", "Read Manual.txt")
+        Assert.True(WaitFor(Function() Not File.Exists(pelritoUtils.GetTempFolder() & "\PDFread.txt"), 5))
+        Dim sFOID As String = "", sClass As String = "", sGeom As String = "", sJSON As String = ""
+        f.myDataEntry.GetUpdatedDataGrid(False, sFOID, sClass, sGeom, sJSON, True)
+        Assert.Equal("Read Manual.txt", pelritoUtils.ExtractJSONfield("PDF QA", sJSON))
+        f.Close()
+    End Sub
+
+End Class
