@@ -39,7 +39,7 @@ Public Class JobsTests
     ' Types into the open on-screen entry and taps Accept.
     Private Shared Sub Type(f As frmMain, sText As String)
         f.myDataEntry.mySIP.txtText.Text = sText
-        Invoke(f.myDataEntry.mySIP, "DoAcceptProcess", False)
+        Accept(f)
     End Sub
 
     ' Taps a list entry of the open on-screen entry; a single choice accepts itself.
@@ -66,7 +66,7 @@ Public Class JobsTests
     End Sub
 
     Private Shared Sub WriteForm(sClass As String, ParamArray sLines() As String)
-        pelritoUtils.WriteCompleteFile(pelritoUtils.GetFormFilePath(sClass), String.Join(vbCrLf, sLines) & vbCrLf)
+        File.WriteAllLines(pelritoUtils.GetFormFilePath(sClass), sLines)
     End Sub
 
     Private Shared Sub RecordTree(f As frmMain, sSpecies As String, sWKT As String)
@@ -95,7 +95,7 @@ Public Class JobsTests
         Dim sCsv As String = pelritoUtils.GetMyDocsFolder() & "\CSV Files"
         Directory.CreateDirectory(sCsv)
         File.WriteAllLines(sCsv & "\Pegs.csv", {"P1,100.5,200.25,5,Peg", "P2,110,210,6,Peg"})
-        pelritoUtils.WriteCompleteFile(pelritoUtils.GetJobPath("My First Job"), "{Comment:""Day one""}," & vbLf & "{_CLASS:""Tree"",_FOID:""T9"",_GEOM:""POINT(1 2 0)""}," & vbLf)
+        pelritoUtils.WriteCompleteFile(pelritoUtils.GetJobPath("My First Job"), "{Comment:""Day one""}," & Environment.NewLine & "{_CLASS:""Tree"",_FOID:""T9"",_GEOM:""POINT(1 2 0)""}," & Environment.NewLine)
         Answer()
         Dim f As frmMain = StartMain()
         Menu(f, "JobManager")

@@ -118,7 +118,8 @@ Public Class ShellTests
         Answer(1)
         Menu(f, "Windows")
         Assert.Equal("Warning: 25 forms that have not been synced", _asked.Last)
-        Assert.True(WaitFor(Function() File.Exists("\Temp\SyncFinished.mrk") And CInt(GetField(f, "_iTimerFunction")) = -1, 20))
+        Assert.Equal(9, GetField(f, "_iTimerFunction"))
+        Assert.True(WaitFor(Function() CInt(GetField(f, "_iTimerFunction")) = -1, 20))
         Assert.Empty(Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder() & "\Outbox"))
         Assert.Contains("/Tracker/kmobileSync?sCompany=ACME&sUser=ann&sFile=job.unsyncd", Served())
 
