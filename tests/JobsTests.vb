@@ -304,6 +304,7 @@ Public Class JobsTests
         Accept(f)
         Assert.Equal("TAG-0042", FieldValue(f, "Tag"))
         Environment.SetEnvironmentVariable("K_SCANNER_CODE", Nothing)
+        File.Delete(pelritoUtils.GetTempFolder() & "\BarCodeScanner.TXT")
 
         ' No geometry yet: the save is refused; with a point it is stored with every value.
         Answer(1)

@@ -9,14 +9,16 @@ Public Module TestHost
     Private ReadOnly _sipAnswers As New Queue(Of String)
     Private _timer As Timer
     Public ReadOnly Messages As New List(Of String)
+    Private ReadOnly _started As New List(Of Form)
 
-    ' Closes the forms an earlier test left open; a new Daldarix folder holding the installed
-    ' configuration with the given KEY=value changes.
+    ' Closes the forms an earlier test left open or closed (their timers run on); a new
+    ' Daldarix folder holding the installed configuration with the given KEY=value changes.
     Public Sub FreshConfig(ParamArray settings() As String)
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().Union(_started).ToList()
             StopTimers(f)
             f.Dispose()
         Next
+        _started.Clear()
         Dim sDal As String = pelritoUtils.GetMyDaldarixFolder()
         If Directory.Exists(sDal) Then Directory.Delete(sDal, True)
         Directory.CreateDirectory(sDal)
@@ -44,6 +46,7 @@ Public Module TestHost
     ' Shows frmMain and waits until its start-up has run (the menu is shown) or the form closed.
     Public Function StartMain() As frmMain
         Dim f As New frmMain()
+        _started.Add(f)
         f.Show()
         WaitFor(Function() f.IsDisposed OrElse (f.myMenu.Visible AndAlso Not CBool(GetField(f, "_bFirstTime"))), 15)
         Pump(0.5)
