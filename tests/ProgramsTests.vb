@@ -31,4 +31,23 @@ Public Class ProgramsTests
         f.Close()
     End Sub
 
+    ' Map Sync: the WMS program is asked for each WMS layer on at the map's level; the tile set it
+    ' leaves is read back when it asks for a redraw.
+    <Fact>
+    Public Sub MapSyncFetchesWmsLayer()
+        FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "LASTEN=366000,343000")
+        Dim sMaps As String = pelritoUtils.GetMyDocsFolder() & "\OS Data"
+        pelritoUtils.WriteCompleteFile(sMaps & "\Aerial.TXT", "Aerial photography")
+        pelritoUtils.SetSetting("LEVEL4", "Aerial", pelritoUtils.GetMyDaldarixFolder() & "\K-Overlay.txt")
+        Dim sRedraw As String = pelritoUtils.GetTempFolder() & "\WMSRedraw.TXT"
+        Dim f As frmMain = StartMain()
+        Menu(f, "MapView")
+        Menu(f, "Map Sync")
+        Assert.True(WaitFor(Function() File.Exists(sMaps & "\Aerial\index.inx"), 20))
+        Assert.True(WaitFor(Function() Not File.Exists(sRedraw), 10))
+        Assert.StartsWith("wms", pelritoUtils.ReadCompleteFile(sMaps & "\Aerial\index.inx"))
+        f.Close()
+        Directory.Delete(sMaps, True)
+    End Sub
+
 End Class
