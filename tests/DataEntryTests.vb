@@ -4,12 +4,6 @@ Imports Resco.Controls.SmartGrid
 
 Public Class DataEntryTests
 
-    Private Shared Sub WriteForm(ByVal sClass As String, ByVal ParamArray sLines() As String)
-        Dim sFile As String = pelritoUtils.GetFormFilePath(sClass)
-        Directory.CreateDirectory(Path.GetDirectoryName(sFile))
-        File.WriteAllLines(sFile, sLines)
-    End Sub
-
     Private Shared Function NewDataEntry(ByRef host As Form) As mDataEntry
         host = New Form
         Dim de As New mDataEntry

@@ -72,15 +72,6 @@ Public Class GpsJobsTests
         Return sb
     End Function
 
-    Private Shared Function FieldValue(f As frmMain, sField As String) As String
-        Dim g As SmartGrid = CType(GetField(f.myDataEntry, "_lstDataEntry"), SmartGrid)
-        Return g.Rows.Cast(Of Row)().First(Function(r) r(1) IsNot Nothing AndAlso r(1).ToString = sField)(0).ToString.Trim
-    End Function
-
-    Private Shared Sub WriteForm(sClass As String, ParamArray sLines() As String)
-        pelritoUtils.WriteCompleteFile(pelritoUtils.GetFormFilePath(sClass), String.Join(vbCrLf, sLines) & vbCrLf)
-    End Sub
-
     Private Shared Function LastGeom() As pelritoMaths.dPT3d
         Dim pts As New List(Of pelritoMaths.dPT3d)
         pelritoMaths.WKTtoPTS(pelritoUtils.ExtractJSONfield("_GEOM", File.ReadAllLines(pelritoUtils.GetConfigSetting("CURRENTJOB")).Last), pts)

@@ -32,10 +32,6 @@ Public Class JobsTests
         Invoke(f.myDataEntry, "lstDataEntry_Click", Nothing, EventArgs.Empty)
     End Sub
 
-    Private Shared Function FieldValue(f As frmMain, sField As String) As String
-        Return Grid(f.myDataEntry, "lstDataEntry").Rows.Cast(Of Row)().First(Function(r) r(1) IsNot Nothing AndAlso r(1).ToString = sField)(0).ToString.Trim
-    End Function
-
     ' Types into the open on-screen entry and taps Accept.
     Private Shared Sub Type(f As frmMain, sText As String)
         f.myDataEntry.mySIP.txtText.Text = sText
@@ -63,10 +59,6 @@ Public Class JobsTests
 
     Private Shared Sub Accept(f As frmMain)
         Invoke(f.myDataEntry.mySIP, "DoAcceptProcess", False)
-    End Sub
-
-    Private Shared Sub WriteForm(sClass As String, ParamArray sLines() As String)
-        File.WriteAllLines(pelritoUtils.GetFormFilePath(sClass), sLines)
     End Sub
 
     Private Shared Sub RecordTree(f As frmMain, sSpecies As String, sWKT As String)

@@ -9,9 +9,7 @@ Public Class MainTests
         FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "LOGIN=Required")
         Dim f As frmMain = StartMain()
         Assert.True(f.IsDisposed)
-        Dim p As Process = Process.Start("pkill", "-f pelritoDeviceSplash.exe")
-        p.WaitForExit()
-        Assert.Equal(0, p.ExitCode)
+        Assert.True(Started("pelritoDeviceSplash.exe"))
 
         pelritoUtils.WriteCompleteFile("\Temp\Validated.txt", "now")
         f = StartMain()

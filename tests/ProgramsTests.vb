@@ -19,9 +19,7 @@ Public Class ProgramsTests
         Assert.Contains("QuickSwitch", Tiles(f))
         Menu(f, "View PDF")
         Assert.Equal(sStore, pelritoUtils.ReadCompleteFile(pelritoUtils.GetTempFolder() & "\PDFinstruction.txt"))
-        Dim p As Process = Process.Start("pkill", "-f " & pelritoUtils.getAppPath().Replace("\", "/") & "/pelritoPDFviewer.exe")
-        p.WaitForExit()
-        Assert.Equal(0, p.ExitCode)
+        Assert.True(Started("pelritoPDFviewer.exe"))
 
         pelritoUtils.WriteCompleteFile(pelritoUtils.GetTempFolder() & "\PDFread.txt", "Read Manual.txt")
         Assert.True(WaitFor(Function() Not File.Exists(pelritoUtils.GetTempFolder() & "\PDFread.txt"), 5))

@@ -2,12 +2,6 @@ Imports System.IO
 
 Public Class SplashTests
 
-    Private Shared Function Started(sExe As String) As Boolean
-        Dim p As Process = Process.Start("pkill", "-f " & pelritoUtils.getAppPath().Replace("\", "/") & "/" & sExe)
-        p.WaitForExit()
-        Return p.ExitCode = 0
-    End Function
-
     Private Shared Function ShowSplash() As Form1
         Dim f As New Form1()
         f.Show()

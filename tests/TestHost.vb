@@ -88,6 +88,24 @@ Public Module TestHost
         Return f.myMenu.Controls.OfType(Of mButton)().Where(Function(b) b.Visible).Select(Function(b) CStr(GetField(b, "_sCmd"))).ToList()
     End Function
 
+    ' A form file of the test's own.
+    Public Sub WriteForm(sClass As String, ParamArray sLines() As String)
+        pelritoUtils.WriteCompleteFile(pelritoUtils.GetFormFilePath(sClass), String.Join(vbCrLf, sLines) & vbCrLf)
+    End Sub
+
+    ' The value shown for a field of the open data entry.
+    Public Function FieldValue(f As frmMain, sField As String) As String
+        Dim g As Resco.Controls.SmartGrid.SmartGrid = CType(GetField(f.myDataEntry, "_lstDataEntry"), Resco.Controls.SmartGrid.SmartGrid)
+        Return g.Rows.Cast(Of Resco.Controls.SmartGrid.Row)().First(Function(r) r(1) IsNot Nothing AndAlso r(1).ToString = sField)(0).ToString.Trim
+    End Function
+
+    ' Whether the program started from the output folder is running; it is stopped.
+    Public Function Started(sExe As String) As Boolean
+        Dim p As Process = Process.Start("pkill", "-f " & pelritoUtils.getAppPath().Replace("\", "/") & "/" & sExe)
+        p.WaitForExit()
+        Return p.ExitCode = 0
+    End Function
+
     ' Queues what a user types into the next prompts of the data entry's QuickSIP.
     Public Sub AnswerSIP(ParamArray texts() As String)
         For Each s As String In texts
