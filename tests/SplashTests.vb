@@ -14,12 +14,15 @@ Public Class SplashTests
         Invoke(f.mySIP, "DoAcceptProcess", False)
     End Sub
 
-    ' J3: unset identity shows placeholders; a tap opens the on-screen entry and saves the value.
+    ' J3: the first start on a new machine copies the installed configuration into a new Daldarix
+    ' folder; unset identity shows placeholders; a tap opens the on-screen entry and saves the value.
     <Fact>
     Public Sub IdentityEntry()
         FreshConfig()
+        Directory.Delete(pelritoUtils.GetMyDaldarixFolder(), True)
+        Dim sInstalled As String = pelritoUtils.ReadCompleteFile(pelritoUtils.getAppPath() & "\install\K-Config.txt")
         Dim f As Form1 = ShowSplash()
-        Assert.True(File.Exists(pelritoUtils.GetMyDaldarixFolder() & "\K-Config.txt"))
+        Assert.Equal(sInstalled, pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\K-Config.txt"))
         Assert.Equal("<Company>", f.lnkCompany.Text)
         Assert.Equal("<DeviceID>", f.lnkDevID.Text)
         Assert.Equal("<UserName>", f.lnkUser.Text)
@@ -30,7 +33,8 @@ Public Class SplashTests
         Enter(f, "Ann")
         Assert.Equal("ACME", f.lnkCompany.Text)
         Assert.Equal("ACME", pelritoUtils.GetConfigSetting("COMPANY"))
-        Assert.Equal("Ann", pelritoUtils.GetConfigSetting("USERNAME"))
+        Assert.Equal(sInstalled.Replace("COMPANY:""""", "COMPANY:""ACME""").Replace("USERNAME:""""", "USERNAME:""Ann"""),
+                     pelritoUtils.ReadCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\K-Config.txt"))
         f.Close()
     End Sub
 

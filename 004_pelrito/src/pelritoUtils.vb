@@ -135,9 +135,10 @@ Public Module pelritoUtils
         Next
     End Sub
 
-    ''' <summary>Copies over any older target; False when the source is missing or the copy fails.</summary>
+    ''' <summary>Copies over any older target, making its folder; False when the source is missing or the copy fails.</summary>
     Public Function CopyFile(ByVal sFrom As String, ByVal sTo As String) As Boolean
         Try
+            EnsureFolderOf(sTo)
             File.Copy(sFrom, sTo, True)
             Return True
         Catch
