@@ -165,15 +165,25 @@ Public Class MapJobsTests
         tm.Start()
     End Sub
 
-    ' J13: the map draws each level's datasets in order with the job on top; zoom in/out by menu
-    ' and zoom bar, drag-pan, arrow keys, zoom to GPS and by window, the label toggle, and the
-    ' position saved on exit is where the next start opens.
+    ' J13: the map's tiles lie on the form, apart; the map draws each level's datasets in order
+    ' with the job on top; zoom in/out by menu and zoom bar, drag-pan, arrow keys, zoom to GPS and
+    ' by window, the label toggle, and the position saved on exit is where the next start opens.
     <Fact>
     Public Sub J13_MapViewDrawZoomPanAndPosition()
         MakeMapData("{_CLASS:""Hedge"",_FOID:""D1-1"",_GEOM:""LINESTRING(366000 342980 0,366000 343120 0)"",_STYLE:""Blue,1"",Type:""Native""}," & vbCrLf & _
                     "{_CLASS:""Tree"",_FOID:""D1-2"",_GEOM:""POINT(366100 343100 0)"",_STYLE:""Green,1,1"",Species:""Oak""}," & vbCrLf)
         Dim f As frmMain = StartMain()
-        Menu(f, "MapView")
+        Dim tile As pelrito.mButton = f.myMenu.Controls.OfType(Of pelrito.mButton)().First(Function(b) b.lblCaption.Text = "Map View")
+        Invoke(tile, "mButton_Click", tile, EventArgs.Empty)                ' as tapped: Home slides out
+        Assert.True(WaitFor(Function() tile.lblCaption.Text = "Record", 5))
+        Dim tiles As List(Of Rectangle) = f.myMenu.Controls.OfType(Of pelrito.mButton)().Where(Function(b) b.Visible).
+            Select(Function(b) New Rectangle(f.myMenu.Left + b.Left, f.myMenu.Top + b.Top, b.Width, b.Height)).ToList()
+        Assert.Equal(8, tiles.Count)
+        Dim form As New Rectangle(0, 0, f.ClientSize.Width + 2, f.ClientSize.Height)   ' a column's tile ends at 118 of the 116 strip
+        For Each r As Rectangle In tiles
+            Assert.True(form.Contains(r), r.ToString() & " off " & form.ToString())
+            Assert.Single(tiles, Function(o) o.IntersectsWith(r))
+        Next
         Dim e As pelritoMapEngine = Engine(f)
         Assert.Equal(Color.LightGreen.ToArgb, PixelAt(f, 365900, 343100).ToArgb)
         Assert.Equal(Color.Pink.ToArgb, PixelAt(f, 366100, 342900).ToArgb)

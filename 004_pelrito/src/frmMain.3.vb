@@ -489,9 +489,11 @@ Partial Public Class frmMain
                     Dim s As String = pelritoUtils.GetConfigSetting("SCREENSIZE")
                     If s = "" Or s.StartsWith("Full") Then
                         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
+                        Me.Bounds = Screen.PrimaryScreen.WorkingArea
                         Me.WindowState = FormWindowState.Maximized
                         Me.myMenu.Height = Me.Height - 20
                     ElseIf s.StartsWith("Fill") Then
+                        Me.Bounds = Screen.PrimaryScreen.WorkingArea
                         Me.WindowState = FormWindowState.Maximized
                         Me.myMenu.Height = Me.Height - 40
                     Else
