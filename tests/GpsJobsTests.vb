@@ -99,8 +99,6 @@ Public Class GpsJobsTests
             Sim(sGps & "A 54.6,-5.9,20;54.6001,-5.9001,20 --interval 500 --sigma 0.02")
             FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "AUTOSTARTGPS=Yes", "GPSPORT=" & sGps & "B", "BTPORT=" & sBt & "B",
                         "SENDNMEA=True", "GRID=3", "TARGETACC=0.05", "AVERAGINGCNT=3", "BIGXYZ=True")
-            WriteForm("JobCard", "{FeatureType:""None""},", "{FieldName:""Name"",FieldDesc:""Job Name"",Mandatory:""True"",FieldType:""Text""},",
-                      "{FieldName:""VideoSurvey"",FieldDesc:""Video survey"",Default:""Yes"",FieldType:""List"",ListEntries:""Yes,No""},")
             f = StartMain()
             WaitFor(Function() CInt(GetField(f, "_iTimerFunction")) = -1, 10)     ' the start's 5 s checks
             Dim en() As Double = Grid3(54.6001, -5.9001)
@@ -121,6 +119,7 @@ Public Class GpsJobsTests
             Menu(f, "JobManager")
             Menu(f, "NewJob")
             f.myDataEntry.SetNewFieldValue("Name", "Walk")
+            f.myDataEntry.SetNewFieldValue("VideoSurvey", "Yes")
             Menu(f, "MakeNewJob")
             Dim sLog As String = Path.ChangeExtension(pelritoUtils.GetJobPath("Walk"), ".LOG")
             Assert.True(WaitFor(Function() File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length >= 2, 5))
