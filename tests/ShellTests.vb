@@ -112,16 +112,29 @@ Public Class ShellTests
         Menu(f, "About")
         Assert.Equal("k-mobile v1.0.0.0" & Environment.NewLine & "Registered to ACME" & Environment.NewLine & "Queued Messages:0", _asked.Last)
 
-        ' After the login's own backlog check (5 s) a backlog of 25 is warned about at Windows.
+        ' After the login's own backlog check (5 s) a queued job of 25 forms is warned about at
+        ' Windows; Sync Now sends it whole and marks it .syncd. With the stand-in stopped its Outbox
+        ' entry stays.
         Assert.True(WaitFor(Function() CInt(GetField(f, "_iTimerFunction")) = -1, 10))
-        pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder() & "\Outbox\job.unsyncd", "25")
+        Dim sJFL As String = pelritoDataEngine.GetCurrentJob()
+        Dim sLnk As String = pelritoUtils.GetMyDaldarixFolder() & "\Outbox\job.lnk"
+        pelritoUtils.WriteCompleteFile(Path.ChangeExtension(sJFL, ".unsyncd"), "25")
+        pelritoUtils.WriteCompleteFile(sLnk, sJFL)
         Answer(1)
         Menu(f, "Windows")
         Assert.Equal("Warning: 25 forms that have not been synced", _asked.Last)
         Assert.Equal(9, GetField(f, "_iTimerFunction"))
         Assert.True(WaitFor(Function() CInt(GetField(f, "_iTimerFunction")) = -1, 20))
-        Assert.Empty(Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder() & "\Outbox"))
-        Assert.Contains("/Tracker/kmobileSync?sCompany=ACME&sUser=ann&sFile=job.unsyncd", Served())
+        Assert.False(File.Exists(sLnk))
+        Assert.Equal(File.ReadAllText(sJFL), File.ReadAllText(Path.ChangeExtension(_sLog, "sync") & "/ACME/ann/" & Path.GetFileName(sJFL)))
+        Assert.True(File.Exists(Path.ChangeExtension(sJFL, ".syncd")))
+        _server.Kill()
+        _server.WaitForExit()
+        _server = Nothing
+        pelritoUtils.WriteCompleteFile(sLnk, sJFL)
+        Menu(f, "Sync")
+        Assert.True(WaitFor(Function() CInt(GetField(f, "_iTimerFunction")) = -1, 20))
+        Assert.True(File.Exists(sLnk))
 
         Answer(2)
         Menu(f, "Windows")

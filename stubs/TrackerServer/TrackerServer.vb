@@ -1,6 +1,8 @@
 ' Stand-in for the tracker server (TRACKERSERVER): answers the requests that k-mobile and torreNia
 ' post, from their content. Usage: TrackerServer <port> [logfile]; listens on 127.0.0.1 only.
 ' A text message for a device is queued with /Tracker/QueueMessage?sCompany=..&sUser=..&sMsg=..
+' A job file posted to kmobileSync is kept beside the log, in the folder of the log's name with the
+' extension .sync, as <company>/<user>/<file>.
 Imports System.IO
 Imports System.Net
 Imports System.Text.RegularExpressions
@@ -24,7 +26,7 @@ Module TrackerServer
             Dim ctx As HttpListenerContext = listener.GetContext()
             Dim sAnswer As String
             Try
-                sAnswer = Answer(ctx.Request.RawUrl)
+                sAnswer = Answer(ctx.Request)
             Catch ex As Exception
                 sAnswer = "ERR:" & ex.Message
             End Try
@@ -43,7 +45,8 @@ Module TrackerServer
         File.AppendAllText(_sLog, s & Environment.NewLine)
     End Sub
 
-    Private Function Answer(ByVal sRawUrl As String) As String
+    Private Function Answer(ByVal req As HttpListenerRequest) As String
+        Dim sRawUrl As String = req.RawUrl
         Dim i As Integer = sRawUrl.IndexOf("?"c)
         Dim sPath As String = If(i < 0, sRawUrl, sRawUrl.Substring(0, i))
         Dim q As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -73,6 +76,14 @@ Module TrackerServer
                 Return "ACK:+++" & sMsgs
             Case "synchronisejobs"
                 Return "LIVEUPDATE: " & LiveRowsFor(Param(q, "json"))
+            Case "kmobilesync"
+                Dim sFile As String = Path.Combine(Path.ChangeExtension(_sLog, "sync"), Param(q, "sCompany"), Param(q, "sUser"), Param(q, "sFile"))
+                Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+                Using fs As New FileStream(sFile, FileMode.Create)
+                    req.InputStream.CopyTo(fs)
+                    If fs.Length <> req.ContentLength64 Then Return "ERR:incomplete body"
+                End Using
+                Return "ACK:" & Param(q, "sFile")
         End Select
         Return "ERR:unknown request"
     End Function

@@ -1,7 +1,7 @@
 ' Stands in for pelritoSync.exe, started by the Sync menu: it posts every Outbox file to the tracker
-' server (TRACKERSERVER), a .lnk entry standing for the job file it names, removes what was
-' received, marks a sent job .syncd (its .unsyncd count cleared) and then writes
-' Temp\SyncFinished.mrk, which k-mobile waits for.
+' server (TRACKERSERVER), a .lnk entry standing for the job file it names, removes what the server
+' answered ACK: for, marks a sent job .syncd (its .unsyncd count cleared), counts any other answer
+' as failed and then writes Temp\SyncFinished.mrk, which k-mobile waits for.
 Imports System.IO
 Imports System.Net
 Imports pelrito
@@ -17,7 +17,8 @@ Module pelritoSync
             If sFile.ToLower.EndsWith(".lnk") Then sSend = pelritoUtils.ReadCompleteFile(sFile).Trim()
             Try
                 Using wc As New WebClient
-                    wc.UploadData(sServer & sQuery & Uri.EscapeDataString(Path.GetFileName(sSend)), File.ReadAllBytes(sSend))
+                    Dim b() As Byte = wc.UploadData(sServer & sQuery & Uri.EscapeDataString(Path.GetFileName(sSend)), File.ReadAllBytes(sSend))
+                    If Not Text.Encoding.UTF8.GetString(b).StartsWith("ACK:") Then Throw New WebException("not received")
                 End Using
                 If sSend <> sFile Then
                     File.Delete(Path.ChangeExtension(sSend, ".unsyncd"))
