@@ -285,11 +285,15 @@ Public Class JobsTests
         Accept(f)
         Assert.Equal("Survey-D1-1-Photo.JPG", FieldValue(f, "Photo"))
 
+        Environment.SetEnvironmentVariable("PELRITO_SKETCH_STROKES", "20,40 300,40")
         TapField(f, "Plan")
         Invoke(f.myDataEntry.mySIP, "panelCamera_Click", Nothing, EventArgs.Empty)
         Assert.True(WaitFor(Function() f.myDataEntry.mySIP.picPreview.Image IsNot Nothing, 30))
+        Dim px As Color = CType(f.myDataEntry.mySIP.picPreview.Image, Bitmap).GetPixel(150, 40)
+        Assert.True(px.R > 200 And px.G < 100)
         Accept(f)
         Assert.Equal("Survey-D1-1-Plan.JPG", FieldValue(f, "Plan"))
+        Environment.SetEnvironmentVariable("PELRITO_SKETCH_STROKES", Nothing)
 
         TapField(f, "Tag")
         Assert.True(WaitFor(Function() f.myDataEntry.mySIP.txtText.Text = "TAG-0042", 30))
