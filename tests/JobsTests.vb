@@ -118,7 +118,7 @@ Public Class JobsTests
         f.myDataEntry.SetNewFieldValue("Name", "Site B")
         Menu(f, "MakeNewJob")
         Assert.Equal(pelritoUtils.GetJobPath("Site B"), pelritoUtils.GetConfigSetting("CURRENTJOB"))
-        Assert.StartsWith("{Name:""Site B"",Description:"""",Client:"""",COMPANY:""ACME""}", File.ReadAllText(pelritoUtils.GetJobPath("Site B")))
+        Assert.StartsWith("{Name:""Site B"",Description:"""",Client:"""",VideoSurvey:"""",COMPANY:""ACME""}", File.ReadAllText(pelritoUtils.GetJobPath("Site B")))
 
         ' Finish & Queue: the job gets its times, a FIN marker and an Outbox link, and leaves the
         ' list until Show All.
@@ -139,7 +139,7 @@ Public Class JobsTests
         AnswerSIP("Copy")
         Menu(f, "Duplicate Job")
         Dim sCopy As String = JobRows(f).Single(Function(r) r.StartsWith("Copy~")).Replace(" New", "")
-        Assert.Matches("^\{Name:""Copy~\d{4}"",Description:"""",Client:"""",COMPANY:""ACME"",DateCreated:", File.ReadAllLines(pelritoUtils.GetJobPath(sCopy)).Single())
+        Assert.Matches("^\{Name:""Copy~\d{4}"",Description:"""",Client:"""",VideoSurvey:"""",COMPANY:""ACME"",DateCreated:", File.ReadAllLines(pelritoUtils.GetJobPath(sCopy)).Single())
         PickJob(f, sCopy)
         Menu(f, "OpenJob")
         Assert.Equal(pelritoUtils.GetJobPath(sCopy), pelritoUtils.GetConfigSetting("CURRENTJOB"))
