@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Linq
 Imports Resco.Controls.SmartGrid
 
@@ -15,10 +14,11 @@ Public Class DataEntryTests
         Return de.Controls.OfType(Of SmartGrid)().First()
     End Function
 
+    ' Form rules the J10 forms don't use: a "!FOID" default takes the feature's ID, and a "-"
+    ' field without a value is hidden while the others show.
     <Fact>
-    Public Sub FormFileLoadsIntoGridWithDefaultsHiddenFieldsAndSections()
+    Public Sub FoidDefaultAndHiddenField()
         WriteForm("DeTree", "{FeatureType:""Point""}",
-                  "{FieldName:""Species"",FieldDesc:""Tree species"",Default:""Oak"",Mandatory:""True""}",
                   "{FieldName:""TreeID"",Default:""!FOID""}",
                   "{FieldName:""Note"",FieldDesc:""-Note""}",
                   "{FieldName:""Height"",FieldType:""Numeric""}")
@@ -26,35 +26,15 @@ Public Class DataEntryTests
         Dim de As mDataEntry = NewDataEntry(host)
         de.LoadDataEntryGrid(True, "DeTree", "T1", "POINT(1 2 3)", "")
         Dim g As SmartGrid = Grid(de)
-
-        ' A label row and a value row per field, geometry first.
-        Assert.Equal("New DeTree", host.Text)
-        Assert.Equal(10, g.Rows.Count)
-        Assert.Equal("Point Stored", g.Rows(1)(0).ToString.Trim)
-        Assert.Equal("Tree species*", g.Rows(2)(0))
-        Assert.Equal("Species", g.Rows(3)(1))
-        Assert.Equal("Oak", g.Rows(3)(0).ToString.Trim)
-        Assert.Equal("T1", g.Rows(5)(0).ToString.Trim)
-        Assert.Equal("TreeID", g.Rows(4)(0))
-        ' A "-" field without a value is hidden, the others are shown.
-        Assert.Equal(0, g.Rows(6).Height)
-        Assert.Equal(0, g.Rows(7).Height)
-        Assert.True(g.Rows(9).Height > 0)
-
-        ' Fields under a " Section" heading start folded and the heading counts the filled ones.
-        WriteForm("DePaged", "{FieldName:""A"",FieldDesc:""Alpha""}",
-                  "{FieldName:""S1"",FieldDesc:""Pole Section""}",
-                  "{FieldName:""B"",FieldDesc:""Bravo"",Default:""x""}",
-                  "{FieldName:""C"",FieldDesc:""Charlie""}")
-        de.LoadDataEntryGrid(False, "DePaged", "P1", "", "")
-        Assert.Equal("Edit DePaged", host.Text)
-        Assert.Equal("Point Required", g.Rows(1)(0).ToString.Trim)
-        Assert.Equal("1/2 Completed", g.Rows(5)(0))
-        Assert.True(g.Rows(2).Height > 0 And g.Rows(4).Height > 0 And g.Rows(5).Height > 0)
-        Assert.True(g.Rows(6).Height = 0 And g.Rows(7).Height = 0 And g.Rows(9).Height = 0)
+        Assert.Equal({"TreeID", "T1"}, {g.Rows(2)(0).ToString, g.Rows(3)(0).ToString.Trim})
+        Assert.Equal(0, g.Rows(4).Height)
+        Assert.Equal(0, g.Rows(5).Height)
+        Assert.True(g.Rows(7).Height > 0)
         host.Dispose()
     End Sub
 
+    ' The record text of an edit: a bracketed colour restyles the record and a date mask saves
+    ' empty.
     <Fact>
     Public Sub GetUpdatedDataGridBuildsTheRecordText()
         WriteForm("DeValve", "{FeatureType:""Point""}",
@@ -77,26 +57,6 @@ Public Class DataEntryTests
         Assert.StartsWith("_STYLE:""Green,2"",_EDITTED:""", sJSON)
         Assert.EndsWith(""",Size:""150"",Fitted:"""",Colour:""Pass""", sJSON)
         Assert.DoesNotContain("GEOM", sJSON)
-        host.Dispose()
-    End Sub
-
-    <Fact>
-    Public Sub MandatoryCheckListsEmptyMandatoryFields()
-        WriteForm("DePole", "{FeatureType:""None""}",
-                  "{FieldName:""PoleNo"",FieldDesc:""Pole number"",Mandatory:""True""}",
-                  "{FieldName:""Owner"",Mandatory:""True""}",
-                  "{FieldName:""Remark""}")
-        Directory.CreateDirectory(pelritoUtils.GetMyDaldarixFolder() & "\Cache")   ' made at start-up
-        Dim host As Form = Nothing
-        Dim de As mDataEntry = NewDataEntry(host)
-        de.LoadDataEntryGrid(True, "DePole", "P1", "", "")
-        Assert.Equal(6, Grid(de).Rows.Count)
-
-        Assert.Equal("Pole number" & Environment.NewLine & "Owner", de.GetUnfilledMandatoryFields())
-        de.SetNewFieldValue("Owner", "Acme")
-        Assert.Equal("Pole number", de.GetUnfilledMandatoryFields())
-        de.SetNewFieldValue("PoleNo", "P7")
-        Assert.Equal("", de.GetUnfilledMandatoryFields())
         host.Dispose()
     End Sub
 

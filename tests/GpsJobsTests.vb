@@ -8,17 +8,7 @@ Imports Resco.Controls.SmartGrid
 Public Class GpsJobsTests
 
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "gpsjobs" & Process.GetCurrentProcess().Id)
-    Private ReadOnly _socats As New List(Of Process)
     Private ReadOnly _sims As New List(Of Process)
-
-    ' A socat pair <dir>/<name>A and <dir>/<name>B; returns <dir>/<name>.
-    Private Function Pty(sName As String) As String
-        Directory.CreateDirectory(_dir)
-        Dim s As String = _dir & "/" & sName
-        _socats.Add(Process.Start("socat", "pty,raw,echo=0,link=" & s & "A pty,raw,echo=0,link=" & s & "B"))
-        WaitFor(Function() File.Exists(s & "A") And File.Exists(s & "B"), 5)
-        Return s
-    End Function
 
     Private Function Sim(sArgs As String) As Process
         Dim p As Process = Process.Start("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GpsSim.exe") & " " & sArgs)
@@ -45,10 +35,7 @@ Public Class GpsJobsTests
 
     Private Sub Finish(f As frmMain)
         CloseMain(f)
-        For Each p As Process In _socats
-            If Not p.HasExited Then p.Kill()
-            p.WaitForExit(2000)
-        Next
+        StopPtys()
         If Directory.Exists(_dir) Then Directory.Delete(_dir, True)
     End Sub
 
@@ -94,7 +81,7 @@ Public Class GpsJobsTests
     Public Sub GpsReceiverJob()
         Dim f As frmMain = Nothing
         Try
-            Dim sGps As String = Pty("gps"), sBt As String = Pty("bt")
+            Dim sGps As String = Pty(_dir, "gps"), sBt As String = Pty(_dir, "bt")
             Dim sbOut As System.Text.StringBuilder = Listen(sBt & "A")
             Sim(sGps & "A 54.6,-5.9,20;54.6001,-5.9001,20 --interval 500 --sigma 0.02")
             FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "AUTOSTARTGPS=Yes", "GPSPORT=" & sGps & "B", "BTPORT=" & sBt & "B",
@@ -124,6 +111,7 @@ Public Class GpsJobsTests
             Dim sLog As String = Path.ChangeExtension(pelritoUtils.GetJobPath("Walk"), ".LOG")
             Assert.True(WaitFor(Function() File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length >= 2, 5))
             Assert.Equal(en(0), pelritoUtils.getCSVFieldN(15, File.ReadAllLines(sLog)(0), ","), 3)
+            Assert.StartsWith("LINESTRING(" & en(0).ToString("0.000") & " ", pelritoDataEngine.LoadLogAsGeom(sLog))    ' the job's track, read back
 
             Menu(f, "MapRecord")
             Menu(f, "DoRecord Tree")
@@ -148,7 +136,7 @@ Public Class GpsJobsTests
             Assert.Equal("Point Required", FieldValue(f, "GEOM"))
             CloseMain(f)
 
-            Dim sGps2 As String = Pty("gps2")
+            Dim sGps2 As String = Pty(_dir, "gps2")
             Sim(sGps2 & "A 54.6,-5.9,20 --interval 500 --sigma 0.1")
             FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "AUTOSTARTGPS=Yes", "GPSPORT=" & sGps2 & "B", "TARGETACC=0.05", "TOLWARNING=True")
             f = StartMain()
@@ -174,7 +162,7 @@ Public Class GpsJobsTests
     Public Sub LaserJob()
         Dim f As frmMain = Nothing
         Try
-            Dim sGps As String = Pty("gps"), sLaser As String = Pty("laser")
+            Dim sGps As String = Pty(_dir, "gps"), sLaser As String = Pty(_dir, "laser")
             Sim(sGps & "A 54.6,-5.9,20 --interval 500 --sigma 0.02")
             FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "AUTOSTARTGPS=Yes", "GPSPORT=" & sGps & "B", "LASERPORT=" & sLaser & "B",
                         "GRID=3", "TARGETACC=0.05", "SCHEMA=Tree+Shot")

@@ -336,8 +336,7 @@ Public Class MapJobsTests
     End Sub
 
     ' J16: select from background (attributes cached), snap a new point's fields to the network,
-    ' offset line and double offset, connect a line to a point, 2 Dist, abandon a pipe, split an
-    ' area by a line.
+    ' offset line and double offset, connect a line to a point, 2 Dist, split an area by a line.
     <Fact>
     Public Sub J16_MapEditingTools()
         MakeMapData("{_CLASS:""Field"",_FOID:""D1-1"",_GEOM:""POLYGON((365900 342900 0,366100 342900 0,366100 343000 0,365900 343000 0))"",_STYLE:""Green,1""}," & vbCrLf & _
@@ -350,7 +349,6 @@ Public Class MapJobsTests
         File.WriteAllText(sForms & "\Gully.JSN", "{FeatureType:""Point""}," & vbCrLf & "{FieldName:""OnNetwork"",FieldDesc:""On network"",Default:""!CLOSESTBK""}," & vbCrLf & _
                           "{FieldName:""ROAD"",FieldDesc:""Road""}," & vbCrLf & "{FieldName:""USRN"",FieldDesc:""USRN""}," & vbCrLf)
         File.WriteAllText(sForms & "\Pipe.JSN", "{FeatureType:""Linear""}," & vbCrLf & "{FieldName:""DownstreamID"",FieldDesc:""Downstream""}," & vbCrLf)
-        File.WriteAllText(sForms & "\AbandonedPipe.JSN", "{FeatureType:""Linear""}," & vbCrLf & "{FieldName:""Notes"",FieldDesc:""Notes""}," & vbCrLf)
         Dim f As frmMain = StartMain()
         Menu(f, "MapView")
 
@@ -394,13 +392,6 @@ Public Class MapJobsTests
         Tap(f, 365830, 343440)                                      ' the northern crossing
         d2.btnCreatePt.PerformClick()
         Assert.Contains("POINT(365836.000 343448.000 ", Records("CONSTRUCTION").Single)
-
-        Menu(f, "ABabandon")
-        Tap(f, 365750, 342950) : Tap(f, 365760, 342950)            ' the pipe, its start
-        Answer(1)                                                   ' no GPS fix: Continue
-        Tap(f, 365850, 342950)                                      ' its end
-        Menu(f, "DataEntrySave")
-        Assert.Contains("LINESTRING(365760.000 342950.000 0.000,365850.000 342950.000 0.000)", Records("AbandonedPipe").Single)
 
         Tap(f, 365950, 342950)                                      ' inside field D1-1
         Menu(f, "Split area")

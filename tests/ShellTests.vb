@@ -23,18 +23,9 @@ Public Class ShellTests
         _watch.Start()
     End Sub
 
-    ' The tracker stand-in on a free port of 127.0.0.1; its requests and answers go to _sLog.
+    ' The tracker stand-in; its requests and answers go to _sLog.
     Private Function StartServer() As String
-        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim iPort As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TrackerServer.exe") & """ " & iPort & " """ & _sLog & """")
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        _server = Process.Start(psi)
-        Assert.Contains("listening", _server.StandardOutput.ReadLine())
-        _sURL = "http://127.0.0.1:" & iPort
+        _server = StartTrackerServer(_sLog, _sURL)
         Return "TRACKERSERVER=" & _sURL
     End Function
 

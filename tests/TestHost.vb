@@ -106,6 +106,41 @@ Public Module TestHost
         Return p.ExitCode = 0
     End Function
 
+    ' The tracker stand-in on a free port of 127.0.0.1, writing its requests and answers to sLog;
+    ' sURL is its address for TRACKERSERVER.
+    Public Function StartTrackerServer(sLog As String, ByRef sURL As String) As Process
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim iPort As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TrackerServer.exe") & """ " & iPort & " """ & sLog & """")
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        Dim p As Process = Process.Start(psi)
+        Assert.Contains("listening", p.StandardOutput.ReadLine())
+        sURL = "http://127.0.0.1:" & iPort
+        Return p
+    End Function
+
+    Private ReadOnly _socats As New List(Of Process)
+
+    ' A socat pair of pseudo-terminals <dir>/<name>A and <dir>/<name>B; returns <dir>/<name>.
+    Public Function Pty(sDir As String, sName As String) As String
+        Directory.CreateDirectory(sDir)
+        Dim s As String = sDir & "/" & sName
+        _socats.Add(Process.Start("socat", "pty,raw,echo=0,link=" & s & "A pty,raw,echo=0,link=" & s & "B"))
+        WaitFor(Function() File.Exists(s & "A") And File.Exists(s & "B"), 5)
+        Return s
+    End Function
+
+    Public Sub StopPtys()
+        For Each p As Process In _socats
+            If Not p.HasExited Then p.Kill()
+            p.WaitForExit(2000)
+        Next
+        _socats.Clear()
+    End Sub
+
     ' Queues what a user types into the next prompts of the data entry's QuickSIP.
     Public Sub AnswerSIP(ParamArray texts() As String)
         For Each s As String In texts

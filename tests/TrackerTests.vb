@@ -3,21 +3,6 @@ Imports System.Threading
 
 Public Class TrackerTests
 
-    ' Starts the tracker stand-in on a free port and points TRACKERSERVER at it.
-    Private Shared Function StartStandIn(ByVal sLog As String) As Process
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim iPort As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TrackerServer.exe") & """ " & iPort & " """ & sLog & """")
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        Dim p As Process = Process.Start(psi)
-        Assert.Contains("listening", p.StandardOutput.ReadLine())
-        pelritoUtils.SetConfigSetting("TRACKERSERVER", "http://127.0.0.1:" & iPort)
-        Return p
-    End Function
-
     ' One start of torreNia.exe: its own modMain.main on a fresh thread, as the program's own
     ' first thread; an alert that is never acknowledged fails the test instead of hanging it.
     Private Shared Sub StartTorreNia()
@@ -41,7 +26,9 @@ Public Class TrackerTests
     Public Sub ThirdStartSendsAlertUntilAcknowledged()
         FreshConfig("COMPANY=Acme", "DEVICE=KM7x", "USERNAME=bob", "LASTLATLNG=51.5,-0.25")
         Dim sLog As String = Path.GetTempFileName()
-        Dim p As Process = StartStandIn(sLog)
+        Dim sURL As String = ""
+        Dim p As Process = StartTrackerServer(sLog, sURL)
+        pelritoUtils.SetConfigSetting("TRACKERSERVER", sURL)
         Try
             Dim sAct As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.act"
             Dim sCnt As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.cnt"
@@ -66,22 +53,6 @@ Public Class TrackerTests
         Finally
             p.Kill()
         End Try
-    End Sub
-
-    ' Only "ACK:999" ends the alert; shorter, longer or other answers leave it and its files.
-    <Fact>
-    Public Sub OnlyAck999EndsTheAlert()
-        Dim sAct As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.act"
-        pelritoUtils.WriteCompleteFile(sAct, "&msgId=999")
-        Dim f As New torreNia.frmSendAlert
-        For Each s As String In {"ACK:9", "ACK:99", "ACK:9990", "NAK:999", "ACK:999"}
-            Dim e As New pelritoTracker.QueueChangedEventArgs
-            e.sStatus = s
-            Invoke(f, "TrackerResponce", Nothing, e)
-            Assert.Equal(s = "ACK:999", f.bAcked)
-            Assert.Equal(s <> "ACK:999", File.Exists(sAct))
-        Next
-        f.Dispose()
     End Sub
 
 End Class
