@@ -2,10 +2,10 @@
 ' sentences (checksums included) that it computes from the positions and laser shots it is given to
 ' one end of a pseudo-terminal pair (socat); GPSPORT / LASERPORT name the other end.
 '   GpsSim <device> [lat,lng,alt;lat,lng,alt;...] [--laser ha,va,sd;...] [--nmea BODY;BODY...]
-'          [--interval ms] [--quality q] [--hdop h] [--sigma m] [--once]
+'          [--interval ms] [--quality q] [--hdop h] [--sigma m]
 ' One epoch per interval: GGA and RMC (and GST with --sigma) for the next position, then the next
 ' laser shot ($PLTIT,HV) and the next --nmea sentence. After the route the last position repeats
-' until stopped (--once stops after the route); with no positions it stops after the shots.
+' until stopped; with no positions it stops after the shots.
 Imports System.IO
 Imports System.Threading
 
@@ -14,12 +14,11 @@ Module GpsSim
     Function Main(ByVal args() As String) As Integer
         Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         If args.Length < 1 Then
-            Console.Error.WriteLine("GpsSim <device> [lat,lng,alt;...] [--laser ha,va,sd;...] [--nmea BODY;...] [--interval ms] [--quality q] [--hdop h] [--sigma m] [--once]")
+            Console.Error.WriteLine("GpsSim <device> [lat,lng,alt;...] [--laser ha,va,sd;...] [--nmea BODY;...] [--interval ms] [--quality q] [--hdop h] [--sigma m]")
             Return 2
         End If
         Dim pos As New List(Of Double()), shots As New List(Of Double()), sentences As New List(Of String)
         Dim iInterval As Integer = 1000, iQuality As Integer = 1, dHDOP As Double = 0.9, dSigma As Double = -1
-        Dim bOnce As Boolean = False
         Dim i As Integer = 1
         Do While i < args.Length
             Select Case args(i)
@@ -29,7 +28,6 @@ Module GpsSim
                 Case "--quality" : i += 1 : iQuality = CInt(Val(args(i)))
                 Case "--hdop" : i += 1 : dHDOP = Val(args(i))
                 Case "--sigma" : i += 1 : dSigma = Val(args(i))
-                Case "--once" : bOnce = True
                 Case Else : pos = Numbers(args(i))
             End Select
             i += 1
@@ -61,8 +59,7 @@ Module GpsSim
                 If iEpoch < sentences.Count Then w.Write(Sentence(sentences(iEpoch)))
                 w.Flush()
                 iEpoch += 1
-                Dim iLast As Integer = Math.Max(If(bOnce, pos.Count, 0), Math.Max(shots.Count, sentences.Count))
-                If (pos.Count = 0 Or bOnce) And iEpoch >= iLast Then Exit Do
+                If pos.Count = 0 And iEpoch >= Math.Max(shots.Count, sentences.Count) Then Exit Do
                 Thread.Sleep(iInterval)
             Loop
         End Using
