@@ -240,7 +240,7 @@ Public Class JobsTests
         FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "SCHEMA=Survey+Tree")
         WriteForm("Survey", "{FeatureType:""Point"",FeatureStyling:""Red,1""},",
                   "{FieldName:""Code"",FieldDesc:""Code"",Mandatory:""True"",FieldType:""Text"",FieldLength:""10"",Default:""Code.TXT""},",
-                  "{FieldName:""Species"",FieldDesc:""Species"",FieldType:""List"",ListEntries:""Oak,Ash""},",
+                  "{FieldName:""Species"",FieldDesc:""Species"",FieldType:""List"",ListEntries:""Oak,Ash" & String.Concat(Enumerable.Range(1, 99).Select(Function(i) ",Elm" & i)) & """},",
                   "{FieldName:""Latin"",FieldDesc:""Latin"",FieldType:""Text""},",
                   "{FieldName:""Leaf"",FieldDesc:""Leaf"",FieldType:""Text""},",
                   "{FieldName:""Count"",FieldDesc:""Count"",FieldType:""Numeric"",FieldLength:""3"",FieldDecimals:""-1"",Min:""1"",Max:""50""},",
@@ -258,9 +258,21 @@ Public Class JobsTests
         Assert.Equal("Ann", FieldValue(f, "Who"))
         Assert.Equal(Date.Now.ToString("dd/MM/yyyy"), FieldValue(f, "Seen"))
 
+        ' The heading's links and length figure lie inside it; a tap on a link does its work.
+        Dim sip As pelritoSIPControl = f.myDataEntry.mySIP
+        Dim tap = Sub(c As Control, bTap As Boolean)
+                      Assert.True(c.Visible AndAlso c.Left >= 0 AndAlso c.Right <= c.Parent.Width, c.Name & " outside the heading")
+                      If bTap Then Invoke(c, "OnClick", EventArgs.Empty)
+                  End Sub
+        Dim red = Function(img As Image) img IsNot Nothing AndAlso CType(img, Bitmap).GetPixel(150, 40).R > 200 AndAlso CType(img, Bitmap).GetPixel(150, 40).G < 100
         TapField(f, "Code")
+        tap(sip.lblLength, False)
+        Assert.Equal("10", sip.lblLength.Text)
         Type(f, "C7")
         TapField(f, "Species")
+        tap(sip.lnkFilter, True)
+        Type(f, "O")
+        Assert.Equal({"Oak"}, Grid(sip, "gridList").Rows.Cast(Of Row)().Where(Function(r) r.Height > 0).Select(Function(r) r(0).ToString))
         Pick(f, "Oak")
         Assert.Equal({"Oak", "Quercus", "Lobed"}, {FieldValue(f, "Species"), FieldValue(f, "Latin"), FieldValue(f, "Leaf")})
 
@@ -275,22 +287,26 @@ Public Class JobsTests
         Assert.Equal("01/02/2025", FieldValue(f, "Seen"))
 
         TapField(f, "Marks")
+        Pick(f, "Leaf")
+        tap(sip.lnkClear, True)
+        Assert.DoesNotContain(Grid(sip, "gridList").Rows.Cast(Of Row)(), Function(r) r(0).ToString.StartsWith("+"))
         Pick(f, "Bark")
         Pick(f, "Root")
         Accept(f)
         Assert.Equal("Bark;Root", FieldValue(f, "Marks"))
 
+        Environment.SetEnvironmentVariable("PELRITO_SKETCH_STROKES", "20,40 300,40")
         TapField(f, "Photo")
-        Assert.True(WaitFor(Function() f.myDataEntry.mySIP.picPreview.Image IsNot Nothing, 30))
+        Assert.True(WaitFor(Function() sip.picPreview.Image IsNot Nothing, 30))
+        Assert.False(red(sip.picPreview.Image))
+        tap(sip.lnkMarkup, True)
+        Assert.True(WaitFor(Function() red(sip.picPreview.Image), 30))
         Accept(f)
         Assert.Equal("Survey-D1-1-Photo.JPG", FieldValue(f, "Photo"))
 
-        Environment.SetEnvironmentVariable("PELRITO_SKETCH_STROKES", "20,40 300,40")
         TapField(f, "Plan")
-        Invoke(f.myDataEntry.mySIP, "panelCamera_Click", Nothing, EventArgs.Empty)
-        Assert.True(WaitFor(Function() f.myDataEntry.mySIP.picPreview.Image IsNot Nothing, 30))
-        Dim px As Color = CType(f.myDataEntry.mySIP.picPreview.Image, Bitmap).GetPixel(150, 40)
-        Assert.True(px.R > 200 And px.G < 100)
+        Invoke(sip, "panelCamera_Click", Nothing, EventArgs.Empty)
+        Assert.True(WaitFor(Function() red(sip.picPreview.Image), 30))
         Accept(f)
         Assert.Equal("Survey-D1-1-Plan.JPG", FieldValue(f, "Plan"))
         Environment.SetEnvironmentVariable("PELRITO_SKETCH_STROKES", Nothing)
@@ -313,7 +329,10 @@ Public Class JobsTests
             Assert.Contains(s, sRec)
         Next
         Dim sJobDir As String = pelritoUtils.GetCurrentJobFolder()
-        Assert.True(File.Exists(sJobDir & "\Survey-D1-1-Photo.JPG") And File.Exists(sJobDir & "\Survey-D1-1-Plan.JPG"))
+        Assert.True(File.Exists(sJobDir & "\Survey-D1-1-Plan.JPG"))
+        Using img As Image = Image.FromFile(sJobDir.Replace("\", "/") & "/Survey-D1-1-Photo.JPG")
+            Assert.True(red(img))
+        End Using
 
         ' The next record remembers Code; a missing mandatory value is refused; cancel stores
         ' nothing.

@@ -312,6 +312,11 @@ Public Class pelritoSIPControl
         lnkMarkup.Visible = False
         lnkFilter.Visible = False
         lnkClear.Visible = False
+        ' Hidden, these do not follow their Right anchor, so they keep the designer's distances here.
+        lnkClear.Left = Panel1.Width - lnkClear.Width - 50
+        lnkMarkup.Left = Panel1.Width - lnkMarkup.Width - 3
+        lnkFilter.Left = Panel1.Width - lnkFilter.Width
+        lblLength.Left = Panel1.Width - lblLength.Width - 3
 
         If pelritoUtils.isLandscape Then
             picPreview.Height = panelCamera.Top + panelCamera.Height - picPreview.Top
