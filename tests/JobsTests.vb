@@ -258,19 +258,20 @@ Public Class JobsTests
         Assert.Equal("Ann", FieldValue(f, "Who"))
         Assert.Equal(Date.Now.ToString("dd/MM/yyyy"), FieldValue(f, "Seen"))
 
-        ' The heading's links and length figure lie inside it; a tap on a link does its work.
+        ' The heading's links and length figure lie inside it; a tap on a link does its work (the
+        ' figure takes none).
         Dim sip As pelritoSIPControl = f.myDataEntry.mySIP
-        Dim tap = Sub(c As Control, bTap As Boolean)
+        Dim tap = Sub(c As Control)
                       Assert.True(c.Visible AndAlso c.Left >= 0 AndAlso c.Right <= c.Parent.Width, c.Name & " outside the heading")
-                      If bTap Then Invoke(c, "OnClick", EventArgs.Empty)
+                      Invoke(c, "OnClick", EventArgs.Empty)
                   End Sub
         Dim red = Function(img As Image) img IsNot Nothing AndAlso CType(img, Bitmap).GetPixel(150, 40).R > 200 AndAlso CType(img, Bitmap).GetPixel(150, 40).G < 100
         TapField(f, "Code")
-        tap(sip.lblLength, False)
+        tap(sip.lblLength)
         Assert.Equal("10", sip.lblLength.Text)
         Type(f, "C7")
         TapField(f, "Species")
-        tap(sip.lnkFilter, True)
+        tap(sip.lnkFilter)
         Type(f, "O")
         Assert.Equal({"Oak"}, Grid(sip, "gridList").Rows.Cast(Of Row)().Where(Function(r) r.Height > 0).Select(Function(r) r(0).ToString))
         Pick(f, "Oak")
@@ -288,7 +289,7 @@ Public Class JobsTests
 
         TapField(f, "Marks")
         Pick(f, "Leaf")
-        tap(sip.lnkClear, True)
+        tap(sip.lnkClear)
         Assert.DoesNotContain(Grid(sip, "gridList").Rows.Cast(Of Row)(), Function(r) r(0).ToString.StartsWith("+"))
         Pick(f, "Bark")
         Pick(f, "Root")
@@ -299,7 +300,7 @@ Public Class JobsTests
         TapField(f, "Photo")
         Assert.True(WaitFor(Function() sip.picPreview.Image IsNot Nothing, 30))
         Assert.False(red(sip.picPreview.Image))
-        tap(sip.lnkMarkup, True)
+        tap(sip.lnkMarkup)
         Assert.True(WaitFor(Function() red(sip.picPreview.Image), 30))
         Accept(f)
         Assert.Equal("Survey-D1-1-Photo.JPG", FieldValue(f, "Photo"))
