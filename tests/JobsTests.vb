@@ -522,9 +522,21 @@ Public Class JobsTests
         Assert.Contains("DoSelect Hedge", Tiles(f))
         Menu(f, "DoSelect Hedge")
         Assert.Equal({"H1"}, ViewRows(f))
-        AnswerSIP("ash")
+        ' The attribute's entry shows the Exact box with its label; ticked, "as" matches no whole value.
+        Dim sip As pelritoSIPControl = f.myDataEntry.mySIP
+        Dim bLabelShown As Boolean
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               If Not sip.chkReview.Visible Then Return
+                               t.Stop()
+                               bLabelShown = sip.chkReview.Text = "Exact" AndAlso sip.chkReview.Height >= sip.chkReview.Font.Height
+                               sip.chkReview.Checked = True
+                               Type(f, "as")
+                           End Sub
+        t.Start()
         filter(4)
-        Assert.Equal({"P3"}, ViewRows(f))
+        Assert.True(bLabelShown, "the Exact box is too low for Mono to draw its label")
+        Assert.Empty(ViewRows(f))
         filter(5)
         Assert.Equal({"P2", "P1"}, ViewRows(f))
         filter(1)

@@ -527,6 +527,7 @@ Public Class pelritoSIPControl
             chkReview.Visible = True
             chkReview.Text = "Exact"
             chkReview.Left = Me.Width - (chkReview.Width - 20)
+            chkReview.Height = chkReview.Font.Height ' Mono draws no text in a check box lower than its font
         End If
 
         txtText.Visible = True
