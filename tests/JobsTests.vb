@@ -522,7 +522,7 @@ Public Class JobsTests
         Assert.Contains("DoSelect Hedge", Tiles(f))
         Menu(f, "DoSelect Hedge")
         Assert.Equal({"H1"}, ViewRows(f))
-        ' The attribute's entry shows the Exact box with its label; ticked, "as" matches no whole value.
+        ' The attribute's entry shows the Exact box with its label; ticked, "ash" matches the whole value.
         Dim sip As pelritoSIPControl = f.myDataEntry.mySIP
         Dim bLabelShown As Boolean
         Dim t As New Timer With {.Interval = 100}
@@ -531,12 +531,12 @@ Public Class JobsTests
                                t.Stop()
                                bLabelShown = sip.chkReview.Text = "Exact" AndAlso sip.chkReview.Height >= sip.chkReview.Font.Height
                                sip.chkReview.Checked = True
-                               Type(f, "as")
+                               Type(f, "ash")
                            End Sub
         t.Start()
         filter(4)
         Assert.True(bLabelShown, "the Exact box is too low for Mono to draw its label")
-        Assert.Empty(ViewRows(f))
+        Assert.Equal({"P3"}, ViewRows(f))
         filter(5)
         Assert.Equal({"P2", "P1"}, ViewRows(f))
         filter(1)
