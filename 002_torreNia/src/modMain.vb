@@ -8,12 +8,12 @@ Module modMain
         dLng = pelritoUtils.getCSVFieldN(1, sLastll, ",")
 
         ' Coordinates are fixed to six decimals, so 51.5 becomes 51.500000.
-        Return "&msgId=999&Company=" & pelritoUtils.GetConfigSetting("COMPANY") _
-                & "&Device=" & pelritoUtils.GetConfigSetting("DEVICE") _
-                & "&User=" & pelritoUtils.GetConfigSetting("USERNAME") _
+        Return "&msgId=999&Company=" & Uri.EscapeDataString(pelritoUtils.GetConfigSetting("COMPANY")) _
+                & "&Device=" & Uri.EscapeDataString(pelritoUtils.GetConfigSetting("DEVICE")) _
+                & "&User=" & Uri.EscapeDataString(pelritoUtils.GetConfigSetting("USERNAME")) _
                 & "&GPSDateTime=" & pelritoUtils.StandardURLDate(Date.Now) _
-                & "&Lat=" & dLat.ToString("0.000000") _
-                & "&Lng=" & dLng.ToString("0.000000")
+                & "&Lat=" & dLat.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) _
+                & "&Lng=" & dLng.ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Private Function CountNumberWithinActivationPeriod(ByVal sLines As List(Of String), ByVal iSecs As Integer)
