@@ -167,7 +167,7 @@ Public Class Form1
 
     Private Function isPINok(ByVal sEnteredPIN As String)
         Dim sPIN As String = pelritoUtils.GeneratePIN(lnkCompany.Text, lnkUser.Text)
-        If (sEnteredPIN = sPIN) Or lnkUser.Text.Contains("fieldsupport") Then
+        If (sEnteredPIN = sPIN) Then
             pelritoUtils.WriteCompleteFile("\Temp\Validated.txt", pelritoUtils.StandardDate(Date.Now, True)) 'create the validation file
             Return True
         End If
