@@ -26,7 +26,8 @@ Public Class frm2Dist
 
         ' Half-angle formula with semiperimeter s. For cc=5, A1=3, A2=4: s=6, the crossing angle a
         ' is 90° and b, the angle at RefPnt2, is about 36.87°. A zero distance or coincident
-        ' control points divides by zero and gives NaN rather than False.
+        ' control points would divide by zero, so those return False.
+        If cc = 0 Or A1 = 0 Or A2 = 0 Then Return False
         Dim s As Double = (cc + A1 + A2) / 2
         Dim p As Double = Math.Sqrt((s * (s - cc)) / (A1 * A2))
         a = 2 * Math.Acos(p)
@@ -89,7 +90,7 @@ Public Class frm2Dist
     End Sub
 
     Public Sub SetXYZ(ByVal iLabel As Integer, ByVal X As Double, ByVal Y As Double)
-        Dim s As String = X.ToString("0.000") + "," + Y.ToString("0.000")
+        Dim s As String = X.ToString("0.000", System.Globalization.CultureInfo.InvariantCulture) + "," + Y.ToString("0.000", System.Globalization.CultureInfo.InvariantCulture)
         If iLabel = 1 Then lblXYZ1.Text = s
         ' The summary is refreshed only when control 2 is set, so control 1 must be set first.
         If iLabel = 2 Then
