@@ -313,7 +313,7 @@ Partial Public Class frmMain
         End If
 
         ' Play sounds according to the GPS accuracy against the target accuracy
-        If dAcc < _dTargetAccuracy Then
+        If dAcc < _dTargetAccuracy And iFixType > 0 Then
 
             ' _iPlayGPSSound 1 plays only the good sound, 2 only the poor one, and 3 both. The in
             ' and out of tolerance sounds play only on a change of state.
@@ -940,7 +940,7 @@ Partial Public Class frmMain
         If MessageBox.Show("camera", GetAppName, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Yes Then
             StartNewApp(getAppPath() & "\myCamera.bat", "", False, False, False)
         ElseIf MessageBox.Show("shutdown", GetAppName, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Yes Then
-            StartNewApp("\\Windows\\awcpwrcd.exe", "ONDOWN", False, False, False)
+            StartNewApp("\Windows\awcpwrcd.exe", "ONDOWN", False, False, False)
         ElseIf MessageBox.Show("Simulate Err Opening", "NMEA ERR", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Yes Then
             NMEA_eNMEAonLaser("$ERR,OPENING")
         Else
