@@ -282,12 +282,12 @@ Partial Public Class frmMain
         End If
     End Sub
     Private Function GPSkmtStartTracking() As Boolean
-        If _bUseNMEAgps Then
-            NMEA.pelritoStartTracking()
-        Else
-            GPStsip.pelritoStartTracking()
-        End If
         Dim bsuc As Boolean
+        If _bUseNMEAgps Then
+            bsuc = NMEA.pelritoStartTracking()
+        Else
+            bsuc = GPStsip.pelritoStartTracking()
+        End If
         Return bsuc
     End Function
 
@@ -488,7 +488,7 @@ Partial Public Class frmMain
         sDateKey = StandardDate(Now, True)
         sTagKey = "_STYLE:" & Chr(34) & sTagKey & Chr(34) & ",DATE_TIME:" & Chr(34) & sDateKey & Chr(34)
         If sJSOn <> "" Then sTagKey = sTagKey & "," & sJSOn
-        _myDataEngine.StoreNewFeature(sFeature, sFOID, sGEOM, sJSOn)
+        _myDataEngine.StoreNewFeature(sFeature, sFOID, sGEOM, sTagKey)
         myMapView.JobRedraw(False)
     End Sub
 
