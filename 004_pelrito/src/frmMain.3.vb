@@ -123,14 +123,21 @@ Partial Public Class frmMain
 
     Private Function CalcCurrentShiftStart(ByVal sStartTimes As String) As DateTime
         Dim al As List(Of String) = sStartTimes.Split(","c).ToList
+        For i As Integer = 0 To al.Count - 1
+            Dim iHour As Integer
+            If Integer.TryParse(al(i).Trim(), iHour) Then al(i) = iHour.ToString
+        Next
         Dim dd As DateTime = Date.Now
         Dim ds As New DateTime(dd.Year, dd.Month, dd.Day, dd.Hour, 0, 0)
-        ' Hours must be listed as plain numbers without leading zeros or spaces, because they are
-        ' matched against Hour.ToString. With "6,18", a call at 14:25 steps back from 14:00 to
-        ' 06:00 the same day, and a call at 03:10 steps back across midnight to 18:00 the day
-        ' before.
+        ' Hours are trimmed and read as numbers before they are matched against Hour.ToString, and
+        ' when no hour matches, the earliest date is returned. With "6,18", a call at 14:25 steps
+        ' back from 14:00 to 06:00 the same day, and a call at 03:10 steps back across midnight to
+        ' 18:00 the day before.
+        Dim iSteps As Integer = 0
         While Not al.Contains(ds.Hour.ToString)
             ds = ds.AddHours(-1)
+            iSteps += 1
+            If iSteps > 24 Then Return Date.MinValue
         End While
         Return ds
     End Function
@@ -332,8 +339,9 @@ Partial Public Class frmMain
         If pelritoUtils.GetConfigSetting("Encryption") = "True" Then
             If pelritoUtils.DecryptJFL(pelritoDataEngine.GetCurrentJob()) = False Then
                 MessageBox.Show("Failed DE 1")
+            Else
+                MessageBox.Show("Decryted")
             End If
-            MessageBox.Show("Decryted")
         End If
         _myDataEngine.LoadCurrentJob()
         CheckFolderSizes()
@@ -385,6 +393,7 @@ Partial Public Class frmMain
             End If
             If pelritoUtils.GetConfigSetting("LIVEDATAFEED") = "" Then
                 pelritoUtils.SetConfigSetting("LIVEDATAFEED", "True")
+                _bLiveFeed = True
             End If
             If pelritoUtils.GetConfigSetting("RESTYLEONEDIT") = "" Then
                 pelritoUtils.SetConfigSetting("RESTYLEONEDIT", "1")
