@@ -640,6 +640,8 @@ Partial Public Class frmMain
             If Math.Abs(vPT.X) < 360 Then 'latlng
                 vPT = QuickLatlngToENZ(vPT)
                 sNEWGEOM = vPT.asWKT
+            Else
+                sNEWGEOM = sGEOM
             End If
 
         Else
