@@ -27,7 +27,7 @@ Partial Public Class frmMain
         End If
 
         sAH = GetConfigSetting("ANTENNAHGT")
-        If sAH <> "" Then _dAH = ToDouble(sAH)
+        If sAH <> "" Then _dAH = ToDouble(sAH) Else _dAH = 0
         ' Antenna height is ANTENNAHGT plus the first "|" field of ANTENNAOFF, e.g. "2.0" and
         ' "0.15|x" give 2.15.
         sAH2 = GetConfigSetting("ANTENNAOFF")
@@ -666,6 +666,7 @@ Partial Public Class frmMain
         sLastInspectionFOID = pelritoUtils.ReadCompleteFile(sPath)
         ' Inspect1 on the parent FOID stored in LastParentID.TXT is set back to "No".
         _myDataEngine.UpdateSingleFieldValue(sLastInspectionFOID, "Inspect1", "No", True, True)
+        Return True
     End Function
     Private Sub AddChunkToCurrentJob(sChunk As String)
         Dim sPath As String
