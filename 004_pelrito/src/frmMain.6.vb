@@ -4,6 +4,7 @@ Partial Public Class frmMain
     Inherits Form
 
 #Region "VARIABLE DECLARATIONS"
+    Private _lLastLiveFeedMsgID As Long = 0
 
 #End Region
 
@@ -25,14 +26,14 @@ Partial Public Class frmMain
                 Dim bChanged As Boolean = False
                 ' Only planar X/Y distance is tested, with a tolerance of 0.005 map units. A line
                 ' whose first and last nodes both sit on the old point has both ends moved.
-                If pelritoMaths.GetDist(pt1.X, pt1.Y, ckFeature.NodeList.First.X, ckFeature.NodeList.First.Y) < 0.005 Then
+                If pelritoMaths.GetDist(pt1.X, pt1.Y, ckFeature.NodeList.First.X, ckFeature.NodeList.First.Y) < 0.005 AndAlso Not IsSamePt(ckFeature.NodeList.First, pt2) Then
                     ckFeature.NodeList.RemoveAt(0)
                     ' Removing then inserting at index 0 keeps the node order, and the moved end
                     ' takes the Z of the new geometry.
                     ckFeature.NodeList.Insert(0, pt2)
                     bChanged = True
                 End If
-                If pelritoMaths.GetDist(pt1.X, pt1.Y, ckFeature.NodeList.Last.X, ckFeature.NodeList.Last.Y) < 0.005 Then
+                If pelritoMaths.GetDist(pt1.X, pt1.Y, ckFeature.NodeList.Last.X, ckFeature.NodeList.Last.Y) < 0.005 AndAlso Not IsSamePt(ckFeature.NodeList.Last, pt2) Then
                     ckFeature.NodeList.RemoveAt(ckFeature.NodeList.Count - 1)
                     ckFeature.NodeList.Add(pt2)
                     bChanged = True
@@ -52,6 +53,10 @@ Partial Public Class frmMain
             i = i + 1
         Loop
     End Sub
+
+    Private Function IsSamePt(ByVal ptA As pelritoMaths.dPT3d, ByVal ptB As pelritoMaths.dPT3d) As Boolean
+        Return ptA.X = ptB.X AndAlso ptA.Y = ptB.Y AndAlso ptA.Z = ptB.Z
+    End Function
 
     Private Sub CreateSecondaryFeatures(ByVal sFOID As String, ByVal sGEOM As String, ByVal sClass As String, ByVal sJSON As String, ByVal bNew As Boolean)
         Dim dWidth As Double
@@ -269,9 +274,12 @@ Partial Public Class frmMain
         Dim dt As Date = DateTime.Now
         Dim dl As Long = dt.Ticks
         ' For present-day clock values Ticks has 18 digits, so keeping the first 11 gives steps of
-        ' 10,000,000 ticks, which is one second. Two messages stored within the same second share
-        ' an ID and a file name.
-        Dim sMsgID As String = dl.ToString.Substring(0, 11)
+        ' 10,000,000 ticks, which is one second. A message stored within the same second as the
+        ' previous one takes the next ID up.
+        Dim lMsgID As Long = CLng(dl.ToString.Substring(0, 11))
+        If lMsgID <= _lLastLiveFeedMsgID Then lMsgID = _lLastLiveFeedMsgID + 1
+        _lLastLiveFeedMsgID = lMsgID
+        Dim sMsgID As String = lMsgID.ToString
 
         Dim sNodes As String = ""
         Dim sGeomType As String = ""
@@ -296,7 +304,7 @@ Partial Public Class frmMain
         Dim sCompany As String = pelritoUtils.GetConfigSetting("COMPANY")
 
         Dim sFullMsg As String
-        sFullMsg = "&msgId=" & sMsgID & "&company=" & sCompany & "&formname=" & sClass & "&FieldUser=" & sFieldUser & "&Foid=" & sFOID & "&kCapDate=" & sKcapDate & "&JobName=" & sJobName & "&digitiserJson=[{" & sFull & "}]"
+        sFullMsg = "&msgId=" & sMsgID & "&company=" & Uri.EscapeDataString(sCompany) & "&formname=" & Uri.EscapeDataString(sClass) & "&FieldUser=" & Uri.EscapeDataString(sFieldUser) & "&Foid=" & Uri.EscapeDataString(sFOID) & "&kCapDate=" & Uri.EscapeDataString(sKcapDate) & "&JobName=" & Uri.EscapeDataString(sJobName) & "&digitiserJson=[{" & sFull & "}]"
 
         Dim sFilename As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\LF" & sMsgID & ".msg"
         ' The cached file is the queue entry, and the send attempt that follows works from the
