@@ -775,7 +775,6 @@ Partial Public Class frmMain
 
         sTest = QuickSIP("Admin Password", "", "")
         If sTest = sREQ Then Return True
-        If sTest = "OVERRIDE_PASSWORD_PLACEHOLDER" Then Return True
 
         Return False
 
@@ -814,8 +813,9 @@ Partial Public Class frmMain
         If GetConfigSetting("Encryption") = "True" Then
             If Not EncryptJFL(GetCurrentJob) Then
                 MessageBox.Show("failed EN 1")
+            Else
+                MessageBox.Show("Encryted")
             End If
-            MessageBox.Show("Encryted")
         End If
 
         Dim sFScreen As String = getAppPath() & "\pelritoDeviceSplash.exe"
