@@ -148,6 +148,7 @@ Partial Public Class frmMain
 
         If pelritoFT Is Nothing Then
             MessageBox.Show("No Instance of Form:" & sNewForm)
+            Exit Sub
         End If
 
         ' If entry cannot be finished, the current form stays open.
