@@ -695,12 +695,14 @@ Partial Public Class frmMain
 
         ' Files matching P*.msg are returned before any other .msg file.
         Dim sFiles() As String = IO.Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder() & "\Cache", "P*.msg") 'returns an array of all file paths in that directory matching the spec
+        Array.Sort(sFiles, Function(a As String, b As String) IO.File.GetCreationTime(a).CompareTo(IO.File.GetCreationTime(b)))
         'Give the P files preference ...
         If sFiles.Length > 0 Then
             Return sFiles(0) 'Oldest is first..
         End If
 
         Dim sFilesB() As String = IO.Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder() & "\Cache", "*.msg") 'returns an array of all file paths in that directory matching the spec
+        Array.Sort(sFilesB, Function(a As String, b As String) IO.File.GetCreationTime(a).CompareTo(IO.File.GetCreationTime(b)))
         If sFilesB.Length > 0 Then
             Return sFilesB(0) 'Oldest is first..
         End If
