@@ -284,7 +284,7 @@ Public Class frmOverMan2
         Dim sPath As String = GetMyMappingMobileFolder & "\" & sParentOverlay
         Dim DName As String
         For Each DName In System.IO.Directory.GetDirectories(sPath)
-            lstSubOverlays.Items.Add(System.IO.Path.GetFileNameWithoutExtension(DName))
+            lstSubOverlays.Items.Add(System.IO.Path.GetFileName(DName))
         Next
         ' FindIndividualOverlay reads the parent overlay name back from Tag.
         lstSubOverlays.Tag = sParentOverlay
