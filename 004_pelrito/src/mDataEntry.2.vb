@@ -257,7 +257,7 @@ Partial Public Class mDataEntry
             If Not isFieldValueRow(OnFieldRow) Then
                 CurRow(0) = CurRow(0).ToString.Trim("*"c)
             End If
-
+            OnFieldRow += 1
         Next
     End Sub
 
