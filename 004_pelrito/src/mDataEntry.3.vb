@@ -443,6 +443,7 @@ Partial Public Class mDataEntry
         Dim dChn As Double = -1
         Dim dLastXYZ As New dPT3d
         Dim sResults As New List(Of String)
+        Dim dChns As New List(Of Double)
         While (True)                    'count the number of  pipe touching the clicked POINT 
             Dim sLine As String = sr.ReadLine()
             If sLine Is Nothing Then
@@ -470,6 +471,7 @@ Partial Public Class mDataEntry
                         dLastXYZ = CalcXYDownLine(aPTS, dChn)
                         iFoundCount = iFoundCount + 1
                         sResults.Add(sClass & ":" & sPipeRef & ":" & dLastXYZ.asWKT)
+                        dChns.Add(dChn)
                     End If
                 End If
             End If
@@ -492,6 +494,7 @@ Partial Public Class mDataEntry
                     If MessageBox.Show("Snap to " & s.Replace(":", Environment.NewLine), "Multiple Pipe Selection", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Yes Then
                         sSelected = s
                         dLastXYZ = WKTtoPT(getCSVField(2, s, ":"))
+                        dChn = dChns(sResults.IndexOf(s))
                         Exit For
                     End If
                 Next
