@@ -131,6 +131,7 @@ Partial Public Class mDataEntry
     Private Function FindCurrentJobAlignmnet() As String
         Dim sJOB As String = GetCurrentJob()
         FindCurrentJobAlignmnet = ""
+        If Not File.Exists(sJOB) Then Exit Function
         Dim sr As New StreamReader(sJOB)
         Dim sJSON As String
         Do
