@@ -284,7 +284,11 @@ Partial Public Class mDataEntry
 
                 If sAvailableList = "!TS" Then
                     ' An existing timestamp is kept, and no panel is shown.
-                    If sFieldValue <> "" Then Exit Sub
+                    If sFieldValue <> "" Then
+                        Me.Height = _OriginalControlHeight
+                        mySIP.Visible = False
+                        Exit Sub
+                    End If
                     sAvailableList = pelritoUtils.StandardDate(Date.Now(), True)
                 End If
 
@@ -450,6 +454,7 @@ Partial Public Class mDataEntry
                 irow.Height = pelritoUtils.pixels(26)
                 If bSkipRow Then irow.Height = 0
 
+                bMultiBox = False
                 If _bIsPlotBox Then
                     If irow(0).ToString.Contains("Multiple") Then
                         bMultiBox = True
@@ -764,7 +769,7 @@ Partial Public Class mDataEntry
 
             If _bIsPlotBox Then
                 Dim sLine As String
-                sLine = e.Cell.Text
+                sLine = sText
                 If sLine.Contains(".JPG") Then e.Cell.Style = Me.lstDataEntry.Styles(2)
             End If
         Else
