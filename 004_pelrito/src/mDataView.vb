@@ -268,6 +268,8 @@ Public Class mDataView
                         'Plotbox summary
                         If _bIsPlotbox = True Then .Item(4) = GetPlotboxAttributSummary(sAllDoet)
                     End If
+                    ' Filters reset row heights, so Plotbox rows get their occupant lines back here.
+                    If _bIsPlotbox = True AndAlso (.Item(1)).ToString.Split(ChrW(10)).Length > 1 Then .Height = ROWHEIGHT * (.Item(1)).ToString.Split(ChrW(10)).Length
                     ' Distance is recomputed on every call for each visible row, rendered or not.
                     ' It runs from the feature's first node to the last point given to
                     ' SetCurrentLocation, which is 0,0 until set.
@@ -383,8 +385,8 @@ Public Class mDataView
             LoadPage(lstDataView.TopmostRowIndex)
         Else
             ApplyFilter(_sCurrentFiltertype)
-            _bFilterReapplyNeeded = False
         End If
+        _bFilterReapplyNeeded = False
         ' Runs the top-level feature filter once, on the first tick after SetupCols set the flag,
         ' and clears any breadcrumb.
         If _bRunParentFilter Then
@@ -1044,6 +1046,7 @@ Public Class mDataView
         If btnShowEdited.Text.Contains("Hidden") Then bShowEditted = False
         ' Clears only the search term; the choice to hide edited records stays.
         FilterAttribute("", bShowEditted)
+        _sCurrentFiltertype = "5,"
         lstDataView.TopmostRowIndex = iSelectedRowSoNotLost
         LoadPage(lstDataView.TopmostRowIndex)
     End Sub
