@@ -11,7 +11,7 @@ Public Class mDriveLines
         ' Reloading clears the list and its selection, so the old index is restored by position,
         ' not by FOID, and then Next moves one on.
         LoadJob(_sJFL)
-        lstInstructions.SelectedIndex = iIndex
+        lstInstructions.SelectedIndex = Math.Min(iIndex, lstInstructions.Items.Count - 1)
         btnNext_Click(sender, e)
     End Sub
 
