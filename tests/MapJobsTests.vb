@@ -377,7 +377,7 @@ Public Class MapJobsTests
         Menu(f, "Offset line")
         Tap(f, 366000, 343330)                                      ' the side
         Assert.Contains("LINESTRING(365800.000 343310.000 0.000,366250.000 343310.000 0.000)", Records("Pipe").Last)
-        Tap(f, 366000, 343300)
+        Tap(f, 366000, 343280)                                      ' D1-3 alone, away from its offset
         AnswerSIP("5")
         Menu(f, "Double offset")
         Assert.Equal(2, Records("Pipe").Where(Function(s) s.Contains(" 343305.000 ") Or s.Contains(" 343295.000 ")).Count)

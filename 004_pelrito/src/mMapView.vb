@@ -118,6 +118,7 @@ Public Class mMapView
     Private Sub picCanvas_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picCanvas.MouseMove
         Dim g As System.Drawing.Graphics = picCanvas.CreateGraphics()
         mEngine.MouseMove(e.X, e.Y, e.Button, g)
+        g.Dispose()
     End Sub
 
     Private Sub picCanvas_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picCanvas.MouseUp
@@ -393,7 +394,8 @@ Public Class mMapView
                             sMDBPath = pelritoUtils.GetFormFilePath(sClassSacnClean)
                         End If
                         If Not System.IO.File.Exists(sMDBPath) Then
-                            sMDBPath = pelritoUtils.GetFormFilePath(sFeatureClass & "_Inspect")
+                            sClassSacnClean = sFeatureClass & "_Inspect"
+                            sMDBPath = pelritoUtils.GetFormFilePath(sClassSacnClean)
                         End If
                         If Not System.IO.File.Exists(sMDBPath) Then
                             sClassSacnClean = sFeatureClass & "_Defect"
@@ -877,6 +879,7 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
                 Dim ptClose As pelritoMaths.dPT3d = _frm2Dist.GetClosestMatch(X, y)
                 mEngine.SetPreviewPoint(ptClose)
             Case 140
+                If _featureSelectedLine Is Nothing Then Exit Sub
                 Dim newnodes As List(Of pelritoMaths.dPT3d) = MoveLineToPoint(_featureSelectedLine.NodeList, New pelritoMaths.dPT3d(X, y, 0))
                 If newnodes Is Nothing Then Exit Sub
                 SaveUndo()
@@ -986,11 +989,17 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
     End Sub
     Private Sub InitMapStuff()
         'Initialise Map
+        RemoveHandler mEngine.Refresh, AddressOf mEngine_RefreshRequest
         AddHandler mEngine.Refresh, AddressOf mEngine_RefreshRequest
+        RemoveHandler mEngine.ExpandMenu, AddressOf mEngine_ExpandMenu
         AddHandler mEngine.ExpandMenu, AddressOf mEngine_ExpandMenu
+        RemoveHandler mEngine.eMapClick, AddressOf mEngine_MapClick
         AddHandler mEngine.eMapClick, AddressOf mEngine_MapClick
+        RemoveHandler mEngine.eMapScaleUpdate, AddressOf mEngine_MapScaleUpdate
         AddHandler mEngine.eMapScaleUpdate, AddressOf mEngine_MapScaleUpdate
+        RemoveHandler mEngine.eLockScreen, AddressOf mEngine_LockScreen
         AddHandler mEngine.eLockScreen, AddressOf mEngine_LockScreen
+        RemoveHandler mEngine.eProgress, AddressOf mEngine_Progress
         AddHandler mEngine.eProgress, AddressOf mEngine_Progress
         Dim sRoot As String = pelritoUtils.GetMyMappingMobileFolder()
         mEngine.SetDataRoot(sRoot)
@@ -1188,7 +1197,7 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
     Public Sub SetOffsetValue(ByVal dOffset As Double, ByVal bDoDoubleOffsetNow As Boolean)
         _dNewLineOffset = dOffset
         If bDoDoubleOffsetNow Then
-            RememberCurrentlySelectedLine()
+            If Not RememberCurrentlySelectedLine() Then Exit Sub
             SaveUndo()
             Dim oNewFeature As New List(Of pelritoMaths.dPT3d)
             If pelritoMaths.ApplyOffset(_featureSelectedLine.NodeList, _dNewLineOffset, oNewFeature) Then
@@ -1682,6 +1691,10 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
         If dist > _dCourseTol Then 'turn arrow to point
             _myNavigateInfo.bShowArrow = True
             _myNavigateInfo.dArrowBrg = brg - _LastBrg
+            If _FixedOrient Then
+                _myNavigateInfo.dptRotatedDeltas.Y = dY - _NavigatePoint.Y
+                _myNavigateInfo.dptRotatedDeltas.X = dX - _NavigatePoint.X
+            End If
         Else 'centre and point bullseye to nose
             _myNavigateInfo.bShowArrow = False
             If _dBullsEyeOrientation = -1 Then _dBullsEyeOrientation = _LastBrg
@@ -1798,7 +1811,7 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
         If _iNavigateMode = 3 Then 'Navigate BottomFeature to Top of Green (RedStart)
             dFrontDist = CDbl(GetNavDist(dX, dY, dZ, _NavigateFeature.First.X, _NavigateFeature.First.Y, _NavigateFeature.First.Z))
             dBackDist = CDbl(GetNavDist(dX, dY, dZ, _NavigateFeature.Last.X, _NavigateFeature.Last.Y, _NavigateFeature.Last.Z))
-            lblNavInstruction.Text = "BoT:" & Environment.NewLine & asYards(dFrontDist) & "y" & ImperialLevelDescription(dZ - _NavigateFeature.First.Z) _
+            lblNavInstruction.Text = "BoT:" & Environment.NewLine & asYards(dFrontDist) & ImperialLevelDescription(dZ - _NavigateFeature.First.Z) _
             & Environment.NewLine & "FoG:" & Environment.NewLine & asYards(dBackDist) & ImperialLevelDescription(dZ - _NavigateFeature.Last.Z)
         ElseIf _iNavigateMode = 4 Then
             dFrontDist = CDbl(GetNavDist(dX, dY, dZ, _NavigateFeature.First.X, _NavigateFeature.First.Y, _NavigateFeature.First.Z))
@@ -1807,7 +1820,7 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
             dFigRDist = CDbl(GetNavDist(dX, dY, dZ, _NavigateFeature.Last.X, _NavigateFeature.Last.Y, _NavigateFeature.Last.Z))
             lblNavInstruction.Text = "BoT:" & Environment.NewLine & asYards(dFrontDist) & ImperialLevelDescription(dZ - _NavigateFeature.First.Z) _
              & Environment.NewLine & "FoG-L:" & Environment.NewLine & asYards(dFigLDist) & ImperialLevelDescription(dZ - _NavigateFeature.Item(_NavigateFeature.Count - 2).Z) _
-             & Environment.NewLine & "FoG-R:" & Environment.NewLine & asYards(dFigRDist) & "y" & ImperialLevelDescription(dZ - _NavigateFeature.Last.Z)
+             & Environment.NewLine & "FoG-R:" & Environment.NewLine & asYards(dFigRDist) & ImperialLevelDescription(dZ - _NavigateFeature.Last.Z)
         ElseIf _iNavigateMode = 5 Then  'Navigate Distance to TopOfGreen
             dFrontDist = CDbl(GetNavDist(dX, dY, dZ, _NavigateFeature.First.X, _NavigateFeature.First.Y, _NavigateFeature.First.Z))
             lblNavInstruction.Text = "BoT:" & Environment.NewLine & asYards(dFrontDist) & ImperialLevelDescription(dZ - _NavigateFeature.First.Z)
@@ -1959,8 +1972,8 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
     End Sub
     ''' <summary>
     ''' Extend (2) and offset (3) use the reading at once as a horizontal distance and ignore dBrg.
-    ''' Any other value stores the reading as radians for the next GPS fix. This method does not
-    ''' reset _iNextLaserFunction.
+    ''' Any other value stores the reading as radians for the next GPS fix. Extend and offset then
+    ''' set _iNextLaserFunction back to 1.
     ''' </summary>
     Public Sub IncomingLaserMeasurement(ByVal dBrg As Double, ByVal dVA As Double, ByVal dDist As Double, ByVal bProcessNow As Boolean)
         If _iNextLaserFunction = 2 Then 'extend
@@ -1968,11 +1981,13 @@ ByVal iAreaNode2 As Integer, ByVal iLineNode2 As Integer, ByVal dptIntersectPt2 
             ' 9.85.
             Dim dHD As Double = dDist * Math.Sin(pelritoMaths.asRads(dVA))
             CalculateLaserExtend(dHD)
+            _iNextLaserFunction = 1
             Exit Sub
         End If
         If _iNextLaserFunction = 3 Then 'offset
             Dim dOffset As Double = dDist * Math.Sin(pelritoMaths.asRads(dVA))
             CalculateLaserOffset(dOffset)
+            _iNextLaserFunction = 1
             Exit Sub
         End If
         _LaserObs.bNewObs = True
