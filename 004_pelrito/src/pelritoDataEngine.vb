@@ -657,7 +657,7 @@ Public Class pelritoDataEngine
         ' The edited feature is appended as a new line at the end of the file, so its fpos changes
         ' to the new offset.
         fNEW.fpos = AppendToJob(fNEW, sJSON)
-        fNEW.WKTtoGeom(sGEOM)
+        If sGEOM <> "" Then fNEW.WKTtoGeom(sGEOM)
         pelritoFeatureList.Add(fNEW)
 
         DropFOIDrecord(sClass, sFOID)
@@ -686,6 +686,7 @@ Public Class pelritoDataEngine
         If Not bFound Then Return False 'Failed 
         If f Is Nothing Then Return False
         Dim sFULLDATA As String = f.GetFullSourceData()
+        If sFULLDATA = "" Then Return False
         ' Strips the leading "{" and the trailing "}," so the text can be passed on as bare
         ' attributes, e.g. "{a:1}," (6 chars) becomes Substring(1, 3) = "a:1".
         sFULLDATA = sFULLDATA.Substring(1, sFULLDATA.Length - 3)
