@@ -989,6 +989,7 @@ Public Class pelritoMapEngine
       gBuffer.DrawEllipse(New Pen(c, 2), p.X - hh, p.Y - hh, hh * 2, hh * 2)
       Dim ar As Point()
       ReDim ar(4)
+      hh = 8
       ar(0) = New Point(0, 0)
       ar(1) = New Point(0, -hh)  'Top
       ar(2) = New Point(hh / 2 + 3, -hh / 2)  '3 Oclock
@@ -2099,7 +2100,7 @@ Public Class pelritoMapEngine
     Dim dScale As Double = 200
     If _bStandardZoomLevels Then
       Select Case iScale
-        Case 0 : dScale = 0.075 : dScale /= _dLevel0Factor
+        Case 0 : dScale = 0.075
         Case 1 : dScale = 0.125
         Case 2 : dScale = 0.25
         Case 3 : dScale = 0.5
@@ -2415,6 +2416,7 @@ Public Class pelritoMapEngine
     For Each sl As String In aLines
       Dim fx As New pelritoDataEngine.pelritoFeature("CL", "F" & i, sl, "1,Red", -1)
       _SelectedFeatures.Add(fx)
+      i += 1
     Next
     RaiseEvent Refresh()
   End Sub
@@ -2671,6 +2673,7 @@ Public Class pelritoMapEngine
     Next
     If dBestDist < 9998 Then
       dX = ptFound.X : dY = ptFound.Y
+      Return True
     End If
   End Function
 
