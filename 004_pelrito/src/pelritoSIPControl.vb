@@ -828,7 +828,7 @@ Public Class pelritoSIPControl
         ' A one-entry list is chosen and auto-accepted at once without showing the grid. External
         ' photo entries are excluded because they need the copy step. iPtr counts split entries,
         ' so "A," counts as 2.
-        If iPtr = 1 AndAlso Not sList.Contains(".JPG(") Then
+        If iPtr = 1 AndAlso gridList.Rows.Count > 0 AndAlso Not sList.Contains(".JPG(") Then
             ProcessGridClick(0, True)
         Else
             ' Only lists of exactly two entries get the large centred buttons.
@@ -1040,7 +1040,7 @@ Public Class pelritoSIPControl
                     pelritoUtils.CopyFile(sTempFile, sTargetFileName)
                 End If
             Else
-                Dim sSchoice As String = sTargetFileName.Substring(0, ip) & "-" & sChoice & ".JPG"
+                Dim sSchoice As String = sTargetFileName.Substring(0, Math.Max(ip, 0)) & "-" & sChoice & ".JPG"
             End If
         End If
 
@@ -1093,13 +1093,14 @@ Public Class pelritoSIPControl
         End If
 
 
-        Dim bmp As System.Drawing.Bitmap
-        Dim g As System.Drawing.Graphics
+        Dim bmp As System.Drawing.Bitmap = Nothing
+        Dim g As System.Drawing.Graphics = Nothing
+        Dim bmp2 As System.Drawing.Bitmap = Nothing
         Dim iHeight As Integer
         Try
             bmp = New System.Drawing.Bitmap(sSource)
             iHeight = iMax * bmp.Height / bmp.Width
-            Dim bmp2 As New System.Drawing.Bitmap(iMax, iHeight)
+            bmp2 = New System.Drawing.Bitmap(iMax, iHeight)
             g = System.Drawing.Graphics.FromImage(bmp2)
             g.DrawImage(bmp, New Rectangle(0, 0, iMax, iHeight), New Rectangle(0, 0, bmp.Width, bmp.Height), GraphicsUnit.Pixel)
             g.Dispose()
@@ -1108,6 +1109,9 @@ Public Class pelritoSIPControl
             bmp2.Dispose()
 
         Catch ex As Exception
+            If g IsNot Nothing Then g.Dispose()
+            If bmp2 IsNot Nothing Then bmp2.Dispose()
+            If bmp IsNot Nothing Then bmp.Dispose()
             MessageBox.Show("Uable to resize image, reduce original resolution")
         End Try
 
@@ -1199,7 +1203,7 @@ Public Class pelritoSIPControl
             If Not System.IO.File.Exists(_sTargetFileName) Then Exit Sub
             CopyPhoto(_sTargetFileName, sOutbox & "\" & System.IO.Path.GetFileName(_sTargetFileName))
 
-            txtText.Text = txtText.Text.Trim(","c) & "," & System.IO.Path.GetFileName(_sTargetFileName)
+            txtText.Text = If(txtText.Text.Trim(","c) = "", "", txtText.Text.Trim(","c) & ",") & System.IO.Path.GetFileName(_sTargetFileName)
 
             MessageBox.Show("FieldSetTo" & txtText.Text)
             Exit Sub
@@ -1480,10 +1484,10 @@ Public Class pelritoSIPControl
                 ' When the entry was saved above, the reopened list contains it, and ShowList
                 ' ticks it because it is passed as the current value.
                 If _sOriginalList.Contains("<Add") Then
-                    ShowList(_sField, txtText.Text, lblDesc.Text, _sOriginalList, _sMultiSepChar)
+                    ShowList(_sField, If(_sCurrentSelection <> "", _sCurrentSelection & _sMultiSepChar, "") & txtText.Text, If(lblDesc.Text.StartsWith("Enter "), lblDesc.Text.Substring(6), lblDesc.Text), _sOriginalList, _sMultiSepChar)
                     Exit Sub
                 Else
-                    txtText.Text = _sCurrentSelection & _sMultiSepChar & txtText.Text
+                    txtText.Text = If(_sCurrentSelection <> "", _sCurrentSelection & _sMultiSepChar, "") & txtText.Text
                 End If
             End If
         End If
@@ -1748,14 +1752,16 @@ Public Class pelritoSIPControl
     Private Function LoadImage(ByVal pic As PictureBox, ByVal sPreviewFile As String) As Boolean
         Try
             If pelritoUtils.isPC() Then
-                Dim sr As New System.IO.StreamReader(sPreviewFile)
-                pic.Image = New Bitmap(sr.BaseStream)
-                sr.Close()
+                Using sr As New System.IO.StreamReader(sPreviewFile)
+                    pic.Image = New Bitmap(sr.BaseStream)
+                    sr.Close()
+                End Using
             Else
                 Dim dRatio As Double
-                Dim sr As New System.IO.StreamReader(sPreviewFile)
-                pic.Image = New Bitmap(sr.BaseStream)
-                sr.Close()
+                Using sr As New System.IO.StreamReader(sPreviewFile)
+                    pic.Image = New Bitmap(sr.BaseStream)
+                    sr.Close()
+                End Using
                 dRatio = pic.Image.Width / pic.Image.Height
                 pic.Width = pic.Height * dRatio
                 pic.Left = (Me.Width - pic.Width) / 2
@@ -1788,6 +1794,7 @@ Public Class pelritoSIPControl
             sPattern = "picture*.jpg"
         End If
 
+        If Not System.IO.Directory.Exists(sFolder) Then Return False
         sFiles = System.IO.Directory.GetFiles(sFolder, sPattern)
         If sFiles.Count <= 0 Then Return False
 
@@ -1947,6 +1954,7 @@ Public Class pelritoSIPControl
     Private Sub mButtonCancel_eClicked(ByVal sFuction As String, ByVal bScrollOut As Boolean, ByVal sSenderName As String) Handles mButtonCancel.eClicked
         TimerNewPhoto.Enabled = False
         TimerBarcode.Enabled = False
+        TimerReecentPhotoRefresh.Enabled = False
         picKeyboard.Image = Nothing
         _sOtherStartText = ""
 
@@ -2415,7 +2423,7 @@ Public Class pelritoSIPControl
 
         ip = txtText.Text.IndexOf("*")
         If ip > 0 Then
-            txtText.Text = txtText.Text.Substring(0, ip - 1)
+            txtText.Text = txtText.Text.Substring(0, ip)
         End If
         pelritoUtils.PlaySoundFile("Laser.WAV")
 
@@ -2439,7 +2447,7 @@ Public Class pelritoSIPControl
             Catch
             End Try
             If txtText.InvokeRequired Then
-                txtText.Invoke(New MethodInvoker(AddressOf UpdateMainTextBox))
+                txtText.BeginInvoke(New MethodInvoker(AddressOf UpdateMainTextBox))
             Else
                 UpdateMainTextBox()
             End If
