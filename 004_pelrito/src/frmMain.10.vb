@@ -53,12 +53,12 @@ Partial Public Class frmMain
         sMsgID = Date.Now.Ticks.ToString.Substring(0, 11)
 
         sMsg = "&msgId=" & sMsgID & _
-                "&Company=" & GetConfigSetting("COMPANY") & _
-                "&Device=" & GetConfigSetting("DEVICE") & _
-                "&User=" & GetConfigSetting("USERNAME") & _
+                "&Company=" & Uri.EscapeDataString(GetConfigSetting("COMPANY")) & _
+                "&Device=" & Uri.EscapeDataString(GetConfigSetting("DEVICE")) & _
+                "&User=" & Uri.EscapeDataString(GetConfigSetting("USERNAME")) & _
                 "&GPSDateTime=" & (StandardURLDate(DateTime.Now)) & _
-                "&Lat=" & dLat.ToString("0.000000") & _
-                "&Lng=" & dLng.ToString("0.000000") & _
+                "&Lat=" & dLat.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) & _
+                "&Lng=" & dLng.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) & _
                 "&Ver=" & GetAppVer()
 
         ' Metrics are read and then cleared whether or not any were present, so each payload is
@@ -160,7 +160,7 @@ Partial Public Class frmMain
                 mkJSONpair("ResponseType", "csv") & _
               "}"
 
-        qs = qs & js
+        qs = qs & Uri.EscapeDataString(js)
 
 
         _myTracker.PostURL(qs)
@@ -175,8 +175,8 @@ Partial Public Class frmMain
 
         Dim sQS As String
 
-        sQS = "sCompany=" & GetConfigSetting("COMPANY") & _
-                "&sUser=" & GetConfigSetting("USERNAME")
+        sQS = "sCompany=" & Uri.EscapeDataString(GetConfigSetting("COMPANY")) & _
+                "&sUser=" & Uri.EscapeDataString(GetConfigSetting("USERNAME"))
         _myTracker.PostURL("/Tracker/kmobileCheckForMsgs?" & sQS)
 
 
