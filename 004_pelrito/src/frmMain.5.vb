@@ -550,7 +550,7 @@ Partial Public Class frmMain
             End If
         Next
         If sLink <> "" Then sBody = sBody & sLink
-        sMSG = "&msgId=" & sMsgFileName & "&sRecipient=" & sEmailTo & "&sTitle=" & asubject & "&sBody=" & sBody
+        sMSG = "&msgId=" & sMsgFileName & "&sRecipient=" & Uri.EscapeDataString(sEmailTo) & "&sTitle=" & Uri.EscapeDataString(asubject) & "&sBody=" & Uri.EscapeDataString(sBody)
         sFile = GetMyDaldarixFolder() & "\Cache\" & sMsgFileName & ".msg"
         WriteCompleteFile(sFile, sMSG)
         ' The message is written to the Cache folder before the queue is sent, so it stays queued
