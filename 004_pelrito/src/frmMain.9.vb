@@ -718,12 +718,12 @@ Partial Public Class frmMain
 
         If GPSkmtRequestLastENZ(dEasting, dNorthing, dHeight) Then
             ' Stored with one decimal, for example "512345.6,178901.2".
-            SetConfigSetting("LASTEN", dEasting.ToString("0.0") & "," & dNorthing.ToString("0.0"))
+            SetConfigSetting("LASTEN", dEasting.ToString("0.0", Globalization.CultureInfo.InvariantCulture) & "," & dNorthing.ToString("0.0", Globalization.CultureInfo.InvariantCulture))
         End If
 
         If GPSkmtRequestLastLatLng(dLat, dLon, dLev) Then
             ' Stored with six decimals, for example "51.500000,-0.120000".
-            SetConfigSetting("LASTLATLNG", dLat.ToString("0.000000") & "," & dLon.ToString("0.000000"))
+            SetConfigSetting("LASTLATLNG", dLat.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) & "," & dLon.ToString("0.000000", Globalization.CultureInfo.InvariantCulture))
         End If
     End Sub
 
