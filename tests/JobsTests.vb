@@ -174,10 +174,10 @@ Public Class JobsTests
     End Sub
 
     ' J9: Record, a class from SCHEMA (the list pages), geometry from map taps, the class's
-    ' form, Save appends the record to the job's .JFL.
+    ' form, Save appends the record to the job's .JFL. A shift start hour written "06" is read as 6.
     <Fact>
     Public Sub RecordPointLineAndArea()
-        FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "SCHEMA=Tree+Hedge+Field+C4+C5+C6+C7+C8+C9+C10+C11")
+        FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "SCHEMA=Tree+Hedge+Field+C4+C5+C6+C7+C8+C9+C10+C11", "SHFFTSTARTTIMES=06")
         Answer()
         Dim f As frmMain = StartMain()
         Menu(f, "MenuRecord")
@@ -245,7 +245,7 @@ Public Class JobsTests
                   "{FieldName:""Leaf"",FieldDesc:""Leaf"",FieldType:""Text""},",
                   "{FieldName:""Count"",FieldDesc:""Count"",FieldType:""Numeric"",FieldLength:""3"",FieldDecimals:""-1"",Min:""1"",Max:""50""},",
                   "{FieldName:""Seen"",FieldDesc:""Seen"",FieldType:""Date/Time"",FieldLength:""10"",Default:""!D""},",
-                  "{FieldName:""Marks"",FieldDesc:""Marks"",FieldType:""List"",ListEntries:""Bark,Leaf,Root"",MultiSelect:"";""},",
+                  "{FieldName:""Marks"",FieldDesc:""Marks"",FieldType:""List"",ListEntries:""Bark,Leaf,Root,<Add Other>"",MultiSelect:"";""},",
                   "{FieldName:""Photo"",FieldDesc:""Photo"",FieldType:""Photo""},",
                   "{FieldName:""Plan"",FieldDesc:""Plan"",FieldType:""Sketch""},",
                   "{FieldName:""Tag"",FieldDesc:""Scan Barcode"",FieldType:""Text""},",
@@ -293,8 +293,10 @@ Public Class JobsTests
         Assert.DoesNotContain(Grid(sip, "gridList").Rows.Cast(Of Row)(), Function(r) r(0).ToString.StartsWith("+"))
         Pick(f, "Bark")
         Pick(f, "Root")
+        Pick(f, "<Add Other>")
+        Type(f, "Moss")                                         ' joins the ticks made before it
         Accept(f)
-        Assert.Equal("Bark;Root", FieldValue(f, "Marks"))
+        Assert.Equal("Bark;Root;Moss", FieldValue(f, "Marks"))
 
         Environment.SetEnvironmentVariable("PELRITO_SKETCH_STROKES", "20,40 300,40")
         TapField(f, "Photo")
@@ -326,7 +328,7 @@ Public Class JobsTests
         f.myDataEntry.SetNewGeom("POINT(10 20 0)", "", "PEN")
         Menu(f, "DataEntrySave")
         Dim sRec As String = JobLines().Last
-        For Each s As String In {"Code:""C7""", "Species:""Oak""", "Latin:""Quercus""", "Count:""12""", "Seen:""01/02/2025""", "Marks:""Bark;Root""", "Photo:""Survey-D1-1-Photo.JPG""", "Plan:""Survey-D1-1-Plan.JPG""", "Tag:""TAG-0042""", "Who:""Ann"""}
+        For Each s As String In {"Code:""C7""", "Species:""Oak""", "Latin:""Quercus""", "Count:""12""", "Seen:""01/02/2025""", "Marks:""Bark;Root;Moss""", "Photo:""Survey-D1-1-Photo.JPG""", "Plan:""Survey-D1-1-Plan.JPG""", "Tag:""TAG-0042""", "Who:""Ann"""}
             Assert.Contains(s, sRec)
         Next
         Dim sJobDir As String = pelritoUtils.GetCurrentJobFolder()
