@@ -372,6 +372,20 @@ Public Class MapJobsTests
         Assert.Contains("_GEOM:""LINESTRING(365800.000 343300.000 0.000,366250.000 343300.000 0.000)""", Records("Pipe").Single(Function(s) s.Contains("D1-3")))
         Assert.Contains("DownstreamID:""D1-4""", Records("Pipe").Single(Function(s) s.Contains("D1-3")))
 
+        ' With MAINTAINCONNECTIVITY the pipe's end goes along with manhole D1-4: saved in place, moved
+        ' and moved back.
+        File.WriteAllText(sForms & "\Manhole.JSN", "{FeatureType:""Point""}," & vbCrLf)
+        pelritoUtils.SetConfigSetting("MAINTAINCONNECTIVITY", "True")
+        For Each x As Integer In {366250, 366300, 366250}
+            Engine(f).SetSelectedFeature(CType(GetField(f, "_myDataEngine"), pelritoDataEngine).pelritoFeatureList.Single(Function(m) m.sFOID = "D1-4"))
+            Menu(f, "MapViewEdit")
+            f.myDataEntry.StartDigitiseProcess()
+            Tap(f, x, 343300)
+            Menu(f, "DigitiseAccept")
+            Menu(f, "DataEntrySave")
+            Assert.Contains(" 0.000," & x & ".000 343300.000 0.000)", Records("Pipe").Single(Function(s) s.Contains("D1-3")))
+        Next
+
         Tap(f, 366000, 343300)
         AnswerSIP("10")
         Menu(f, "Offset line")
