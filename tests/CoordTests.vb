@@ -2,7 +2,7 @@ Imports System.IO
 
 Public Class CoordTests
 
-    ' J1: grids 2 and 3 are plain transverse Mercator; grid 1 adds the shifts of the binary file.
+    ' Grids 2 and 3 are plain transverse Mercator; grid 1 adds the shifts of the binary file.
     <Fact>
     Public Sub GridCoordinatesAndRefusals()
         Dim e, n, z As Double

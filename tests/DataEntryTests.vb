@@ -14,7 +14,7 @@ Public Class DataEntryTests
         Return de.Controls.OfType(Of SmartGrid)().First()
     End Function
 
-    ' Form rules the J10 forms don't use: a "!FOID" default takes the feature's ID, and a "-"
+    ' Form rules the data entry job's forms don't use: a "!FOID" default takes the feature's ID, and a "-"
     ' field without a value is hidden while the others show.
     <Fact>
     Public Sub FoidDefaultAndHiddenField()

@@ -3,7 +3,7 @@ Imports System.Linq
 Imports System.Threading
 Imports Resco.Controls.SmartGrid
 
-' GPS (J18) and laser (J19) jobs from k-mobile's start, with the stand-in GpsSim writing to one end
+' GPS and laser jobs from k-mobile's start, with the stand-in GpsSim writing to one end
 ' of socat pseudo-terminal pairs and the configuration naming the other end.
 Public Class GpsJobsTests
 
@@ -73,7 +73,7 @@ Public Class GpsJobsTests
         Return {e, n}
     End Function
 
-    ' J18: the GPS tile and panel show fix, satellites and accuracy; the big XYZ panel shows the
+    ' The GPS tile and panel show fix, satellites and accuracy; the big XYZ panel shows the
     ' grid E/N (GRID 3); GGA goes out on BTPORT; a job with VideoSurvey logs the fixes into its
     ' .LOG; averaging gives the record its point and its Cancel leaves the point to be taken;
     ' out of tolerance the record asks, and Cancel records nothing.
@@ -154,7 +154,7 @@ Public Class GpsJobsTests
         End Try
     End Sub
 
-    ' J19: a laser shot outside a record offers the features and offsets the next fix by its
+    ' A laser shot outside a record offers the features and offsets the next fix by its
     ' bearing and horizontal distance; a shot into a form with !LASER fields fills them; a
     ' sentence whose class has a form records that class with its !NMEA fields; the $ERR
     ' sentence offers the reset.

@@ -79,7 +79,7 @@ Public Class JobsTests
         g.ActiveRowIndex = g.Rows.Cast(Of Row)().ToList().FindIndex(Function(r) Engine(f).pelritoFeatureList(CInt(r(2))).sFOID = sFOID)
     End Sub
 
-    ' J8: the list imports the CSV files; Open; the next segment; New from the JobCard; Finish &
+    ' The list imports the CSV files; Open; the next segment; New from the JobCard; Finish &
     ' Queue; Show All; Duplicate; Delete; Delete All Finished (queued jobs kept); the day job.
     <Fact>
     Public Sub JobManager()
@@ -173,7 +173,7 @@ Public Class JobsTests
         f.Close()
     End Sub
 
-    ' J9: Record, a class from SCHEMA (the list pages), geometry from map taps, the class's
+    ' Record, a class from SCHEMA (the list pages), geometry from map taps, the class's
     ' form, Save appends the record to the job's .JFL. A shift start hour written "06" is read as 6.
     <Fact>
     Public Sub RecordPointLineAndArea()
@@ -233,7 +233,7 @@ Public Class JobsTests
         f.Close()
     End Sub
 
-    ' J10: each field type through the on-screen entry, "!" defaults, remembered values, .ILU
+    ' Each field type through the on-screen entry, "!" defaults, remembered values, .ILU
     ' lookups, the mandatory check and cancel.
     <Fact>
     Public Sub DataEntryFieldTypes()
@@ -353,7 +353,7 @@ Public Class JobsTests
         f.Close()
     End Sub
 
-    ' J10: a sectioned form (fold, counts, Back), a child feature recorded on the parent's point
+    ' A sectioned form (fold, counts, Back), a child feature recorded on the parent's point
     ' and back to the parent, Repeat of remembered values, auto-accept of an ImmediateSave form.
     <Fact>
     Public Sub DataEntrySectionsChildRepeatAutoAccept()
@@ -421,7 +421,7 @@ Public Class JobsTests
         f.Close()
     End Sub
 
-    ' J11: edit and delete from the Data View and from the map (a tap selects), Undo Last, in a
+    ' Edit and delete from the Data View and from the map (a tap selects), Undo Last, in a
     ' job the program wrote and loaded again at its next start.
     <Fact>
     Public Sub EditDeleteAndUndo()
@@ -488,7 +488,7 @@ Public Class JobsTests
         f.Close()
     End Sub
 
-    ' J12: the Data View list (newest first, preview text), the filters (all, hide updated, single
+    ' The Data View list (newest first, preview text), the filters (all, hide updated, single
     ' class, attribute, plot), search, the distance column, row moves and zoom to a feature.
     <Fact>
     Public Sub DataView()

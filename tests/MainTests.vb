@@ -2,7 +2,7 @@ Imports System.IO
 
 Public Class MainTests
 
-    ' J6: the login gate restarts the splash when the splash has not validated a login; with a
+    ' The login gate restarts the splash when the splash has not validated a login; with a
     ' validated login Home shows its tiles; with no company the first start opens the Settings.
     <Fact>
     Public Sub StartUpGateHomeAndFirstTimeSettings()
@@ -26,7 +26,7 @@ Public Class MainTests
         f.Close()
     End Sub
 
-    ' J7: Settings sits behind the admin password; Save writes every field to K-Config.txt.
+    ' Settings sits behind the admin password; Save writes every field to K-Config.txt.
     <Fact>
     Public Sub SettingsBehindPasswordSaveAndCancel()
         FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "ADMINPASSWORD=4321")

@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.Linq
 
-' Map jobs (J13-J17) run from k-mobile's start on map data the tests make: four raster tiles of
+' Map jobs run from k-mobile's start on map data the tests make: four raster tiles of
 ' 500 m (index.inx), a vector overlay Roads.GRP/.LAY and the fixed network overlays, with the
 ' datasets of each level in K-Overlay.txt.
 Public Class MapJobsTests
@@ -165,11 +165,11 @@ Public Class MapJobsTests
         tm.Start()
     End Sub
 
-    ' J13: the map's tiles lie on the form, apart; the map draws each level's datasets in order
+    ' The map's tiles lie on the form, apart; the map draws each level's datasets in order
     ' with the job on top; zoom in/out by menu and zoom bar, drag-pan, arrow keys, zoom to GPS and
     ' by window, the label toggle, and the position saved on exit is where the next start opens.
     <Fact>
-    Public Sub J13_MapViewDrawZoomPanAndPosition()
+    Public Sub MapViewDrawZoomPanAndPosition()
         MakeMapData("{_CLASS:""Hedge"",_FOID:""D1-1"",_GEOM:""LINESTRING(366000 342980 0,366000 343120 0)"",_STYLE:""Blue,1"",Type:""Native""}," & vbCrLf & _
                     "{_CLASS:""Tree"",_FOID:""D1-2"",_GEOM:""POINT(366100 343100 0)"",_STYLE:""Green,1,1"",Species:""Oak""}," & vbCrLf)
         Dim f As frmMain = StartMain()
@@ -231,10 +231,10 @@ Public Class MapJobsTests
         Assert.Equal(1, Engine(f).GetZoomLevel)
     End Sub
 
-    ' J14: the Map Manager switches a dataset on at a level, moves one to the top (drawn last),
+    ' The Map Manager switches a dataset on at a level, moves one to the top (drawn last),
     ' sets the map style, and zooms to a chosen sub-dataset.
     <Fact>
-    Public Sub J14_MapManagerLevelsOrderStyleAndZoom()
+    Public Sub MapManagerLevelsOrderStyleAndZoom()
         MakeMapData("")
         Dim f As frmMain = StartMain()
         Menu(f, "MapView")
@@ -266,10 +266,10 @@ Public Class MapJobsTests
         Assert.Equal(4, Engine(f).GetZoomLevel)
     End Sub
 
-    ' J15: a line by taps (undo, discard, accept, save); join segments and offset move; a point
+    ' A line by taps (undo, discard, accept, save); join segments and offset move; a point
     ' by GPS; a line by GPS nodes and auto record by distance; rapid record by tap.
     <Fact>
-    Public Sub J15_DigitiseByTapAndGps()
+    Public Sub DigitiseByTapAndGps()
         MakeMapData("", "TARGETACC=5", "ABSTARGETACC=10", "AUTORECDIST=5")
         Dim f As frmMain = StartMain()
         WaitFor(Function() CInt(GetField(f, "_iTimerFunction")) = -1, 10)   ' the start-up checks
@@ -335,10 +335,10 @@ Public Class MapJobsTests
         Assert.Contains("POINT(365950.000 342950.000 ", Records("Tree").Last)
     End Sub
 
-    ' J16: select from background (attributes cached), snap a new point's fields to the network,
+    ' Select from background (attributes cached), snap a new point's fields to the network,
     ' offset line and double offset, connect a line to a point, 2 Dist, split an area by a line.
     <Fact>
-    Public Sub J16_MapEditingTools()
+    Public Sub MapEditingTools()
         MakeMapData("{_CLASS:""Field"",_FOID:""D1-1"",_GEOM:""POLYGON((365900 342900 0,366100 342900 0,366100 343000 0,365900 343000 0))"",_STYLE:""Green,1""}," & vbCrLf & _
                     "{_CLASS:""Hedge"",_FOID:""D1-2"",_GEOM:""LINESTRING(366000 342850 0,366000 343050 0)"",_STYLE:""Blue,1"",Type:""Native""}," & vbCrLf & _
                     "{_CLASS:""Pipe"",_FOID:""D1-3"",_GEOM:""LINESTRING(365800 343300 0,366200 343300 0)"",_STYLE:""Blue,1""}," & vbCrLf & _
@@ -415,11 +415,11 @@ Public Class MapJobsTests
         Assert.True(fields.All(Function(s) s.Contains("10000.000""") And s.Contains("366000.000 342900.000")))
     End Sub
 
-    ' J17: navigation to a job point from the map toolbox: the panel's arrow and distance to go
+    ' Navigation to a job point from the map toolbox: the panel's arrow and distance to go
     ' follow the fixes (and map taps as manual fixes); a tap on the panel ends it; then navigation
     ' to the last snapped background point.
     <Fact>
-    Public Sub J17_NavigateToFeatureAndBackgroundPoint()
+    Public Sub NavigateToFeatureAndBackgroundPoint()
         MakeMapData("{_CLASS:""Tree"",_FOID:""D1-1"",_GEOM:""POINT(366050 343050 0)"",_STYLE:""Green,1"",Species:""Oak""}," & vbCrLf)
         Dim f As frmMain = StartMain()
         Menu(f, "MapView")

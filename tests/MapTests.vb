@@ -25,7 +25,7 @@ Public Class MapTests
         File.Delete(sGRP)
     End Sub
 
-    ' Map engine pen beyond the J13 drag: a jitter of a pixel is still a tap on the world point
+    ' Map engine pen beyond the map view's drag: a jitter of a pixel is still a tap on the world point
     ' under the pen, and a swipe from the left edge to the right half locks the screen unpanned.
     <Fact>
     Public Sub EngineTapJitterAndSwipe()

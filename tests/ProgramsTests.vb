@@ -1,6 +1,6 @@
 Imports System.IO
 
-' Outside programs that a job starts and waits on (J22), from k-mobile's side.
+' Outside programs that a job starts and waits on, from k-mobile's side.
 Public Class ProgramsTests
 
     ' View PDF: the viewer is told the class's PDF folder and what it reports read goes into

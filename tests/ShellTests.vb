@@ -48,7 +48,7 @@ Public Class ShellTests
         Return Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder() & "\Cache", "*.msg")
     End Function
 
-    ' J20: a fix queues a tracking message in Cache that its ACK removes; live job sync merges a
+    ' A fix queues a tracking message in Cache that its ACK removes; live job sync merges a
     ' colleague's row into the job; a record sends its live feed and its e-mail; a server message
     ' shows the alert icon until it is acknowledged.
     <Fact>
@@ -90,7 +90,7 @@ Public Class ShellTests
         Close(f)
     End Sub
 
-    ' J21: About; the update check (VERSIONREQUIRED); the backlog warning whose Sync Now runs the
+    ' About; the update check (VERSIONREQUIRED); the backlog warning whose Sync Now runs the
     ' sync program and waits for its marker; the lone-worker toggle; exit; power down.
     <Fact>
     Public Sub AboutUpdatesSyncBacklogAndExits()
@@ -145,7 +145,7 @@ Public Class ShellTests
         File.Delete("\Temp\PowerDown.mrk")
     End Sub
 
-    ' J23: at login a full Outbox is warned about, a full job folder archives 250 photos into a ZIP,
+    ' At login a full Outbox is warned about, a full job folder archives 250 photos into a ZIP,
     ' old backups are cleared and finished jobs past AUTOHOUSEKEEP are deleted.
     <Fact>
     Public Sub FolderSizesPhotoArchiveBackupsAndHousekeeping()
@@ -189,7 +189,7 @@ Public Class ShellTests
         Directory.Delete(sCard, True)
     End Sub
 
-    ' J24: on a PC of a VALTAVIA company the map toolbox lists the drive lines; selecting one shows
+    ' On a PC of a VALTAVIA company the map toolbox lists the drive lines; selecting one shows
     ' only it, centred; Done stamps its CapDate and moves on; DriveLines again closes the list.
     <Fact>
     Public Sub DriveLinesListShowAndDone()

@@ -14,7 +14,7 @@ Public Class SplashTests
         Invoke(f.mySIP, "DoAcceptProcess", False)
     End Sub
 
-    ' J3: the first start on a new machine copies the installed configuration into a new Daldarix
+    ' The first start on a new machine copies the installed configuration into a new Daldarix
     ' folder; unset identity shows placeholders; a tap opens the on-screen entry and saves the value.
     <Fact>
     Public Sub IdentityEntry()
@@ -38,7 +38,7 @@ Public Class SplashTests
         f.Close()
     End Sub
 
-    ' J4: with LOGIN Required a wrong PIN starts nothing; the right one validates and starts
+    ' With LOGIN Required a wrong PIN starts nothing; the right one validates and starts
     ' k-mobile, and the splash closes after its countdown.
     <Fact>
     Public Sub PinLoginStartsMainApp()
@@ -59,7 +59,7 @@ Public Class SplashTests
         Assert.True(WaitFor(Function() f.IsDisposed, 12))
     End Sub
 
-    ' J5: the first tick handles a power-down request and a pending alert; an active lone worker
+    ' The first tick handles a power-down request and a pending alert; an active lone worker
     ' without its background program is reported.
     <Fact>
     Public Sub StartTimeChecks()

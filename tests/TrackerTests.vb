@@ -20,7 +20,7 @@ Public Class TrackerTests
         If err IsNot Nothing Then Throw err
     End Sub
 
-    ' J2: a stale count is dropped, the third start within 60 s sends the alert with the stored
+    ' A stale count is dropped, the third start within 60 s sends the alert with the stored
     ' identity and last position until ACK:999, and a pending alert.act is resent as stored.
     <Fact>
     Public Sub ThirdStartSendsAlertUntilAcknowledged()
