@@ -695,7 +695,7 @@ Public Class pelritoDataEngine
         sFULLDATA = pelritoUtils.RemoveJSONfield("_GEOM", sFULLDATA)
         sFULLDATA = pelritoUtils.RemoveJSONfield("_CLASS", sFULLDATA)
         sFULLDATA = pelritoUtils.RemoveJSONfield("_FOID", sFULLDATA)
-        Dim bKay As Integer = StoreUpdatedFeature(f.sCLASS, sFOID, sNewGeom, sFULLDATA)
+        StoreUpdatedFeature(f.sCLASS, sFOID, sNewGeom, sFULLDATA)
         Return True
 
 
@@ -729,7 +729,7 @@ Public Class pelritoDataEngine
         ' Bare attributes as in SetNewLocation: AppendToJob writes the braces, _CLASS, _FOID and _GEOM.
         sFULLDATA = pelritoUtils.RemoveJSONfield("_FOID", pelritoUtils.RemoveJSONfield("_CLASS", pelritoUtils.RemoveJSONfield("_GEOM", sFULLDATA.Substring(1, sFULLDATA.Length - 3))))
 
-        Dim bKay As Integer = StoreUpdatedFeature(f.sCLASS, sFOID, sGeom, sFULLDATA)
+        StoreUpdatedFeature(f.sCLASS, sFOID, sGeom, sFULLDATA)
 
         Return True
     End Function
