@@ -50,28 +50,28 @@ Public Class ShellTests
 
     ' A fix queues a tracking message in Cache that its ACK removes; live job sync merges a
     ' colleague's row into the job; a record sends its live feed and its e-mail; a server message
-    ' shows the alert icon until it is acknowledged.
+    ' shows the alert icon until it is acknowledged. The company's name holds an "&".
     <Fact>
     Public Sub TrackingLiveSyncFeedEmailAndAlerts()
-        FreshConfig("COMPANY=ACME", "DEVICE=KM7x", "USERNAME=ann", StartServer(), "TRACKINT=1mins", "LIVEDATAFEED=True",
+        FreshConfig("COMPANY=ACME & Sons", "DEVICE=KM7x", "USERNAME=ann", StartServer(), "TRACKINT=1mins", "LIVEDATAFEED=True",
                     "LIVEJOBSYNC=True", "AUTOSTARTGPS=Yes", "TARGETACC=10", "ABSTARGETACC=10", "SCHEMA=Hazard")
         File.WriteAllLines(pelritoUtils.GetFormFilePath("Hazard"), {"{FeatureType:""Point""}", "{FieldName:""Kind"",Default:""Wasp nest""}",
                            "{FieldName:""emailto"",FieldDesc:""-Email"",Default:""office@acme.example""}"})
         Dim sJFL As String = pelritoDataEngine.GetCurrentJob()
         Dim wc As New WebClient
-        wc.DownloadString(_sURL & "/Tracker/AddAssetMobile?&msgId=7&company=ACME&formname=Tree&FieldUser=bob&Foid=BOB-1&JobName=My%20First%20Job" &
+        wc.DownloadString(_sURL & "/Tracker/AddAssetMobile?&msgId=7&company=ACME%20%26%20Sons&formname=Tree&FieldUser=bob&Foid=BOB-1&JobName=My%20First%20Job" &
                           "&digitiserJson=" & Uri.EscapeDataString("[{points:[{""eastNorth"":{""x"":""10"",""y"":""20""},""alt"":""0""}],""type"":""Point"",""data"":{Species:""Oak""}}]"))
         Dim f As frmMain = StartMain()
 
         f.NMEA.ProcessSentence(GGA, False)
-        Assert.Contains("&Company=ACME&Device=KM7x&User=ann&GPSDateTime=", File.ReadAllText(CacheMessages().Single()))
+        Assert.Contains("&Company=ACME%20%26%20Sons&Device=KM7x&User=ann&GPSDateTime=", File.ReadAllText(CacheMessages().Single()))
         Assert.True(WaitFor(Function() CacheMessages().Length = 0, 10))
         Assert.Contains("&Lat=53.500000&Lng=-8.000000", Served())
         Assert.True(WaitFor(Function() Directory.GetFiles(Path.GetDirectoryName(sJFL), "*.live").Length = 1, 10))
         Menu(f, "DataView")
         Assert.Contains("{_CLASS:""Tree"",_FOID:""BOB-1"",_GEOM:""POINT(10 20 0)"",Species:""Oak""},", File.ReadAllText(sJFL))
 
-        wc.DownloadString(_sURL & "/Tracker/QueueMessage?sCompany=ACME&sUser=ann&sMsg=Call%20the%20office")
+        wc.DownloadString(_sURL & "/Tracker/QueueMessage?sCompany=ACME%20%26%20Sons&sUser=ann&sMsg=Call%20the%20office")
         Menu(f, "DoRecord Hazard")
         Menu(f, "DataEntrySave")
         Assert.True(WaitFor(Function() File.Exists("\Temp\NewMessages.txt") And CacheMessages().Length = 0, 10))
