@@ -1484,7 +1484,7 @@ Public Class pelritoSIPControl
                 ' When the entry was saved above, the reopened list contains it, and ShowList
                 ' ticks it because it is passed as the current value.
                 If _sOriginalList.Contains("<Add") Then
-                    ShowList(_sField, If(_sCurrentSelection <> "", _sCurrentSelection & _sMultiSepChar, "") & txtText.Text, If(lblDesc.Text.StartsWith("Enter "), lblDesc.Text.Substring(6), lblDesc.Text), _sOriginalList, _sMultiSepChar)
+                    ShowList(_sField, If(_sCurrentSelection <> "", _sCurrentSelection & _sMultiSepChar, "") & txtText.Text, lblDesc.Text.Replace("Enter ", ""), _sOriginalList, _sMultiSepChar)
                     Exit Sub
                 Else
                     txtText.Text = If(_sCurrentSelection <> "", _sCurrentSelection & _sMultiSepChar, "") & txtText.Text
@@ -1754,13 +1754,11 @@ Public Class pelritoSIPControl
             If pelritoUtils.isPC() Then
                 Using sr As New System.IO.StreamReader(sPreviewFile)
                     pic.Image = New Bitmap(sr.BaseStream)
-                    sr.Close()
                 End Using
             Else
                 Dim dRatio As Double
                 Using sr As New System.IO.StreamReader(sPreviewFile)
                     pic.Image = New Bitmap(sr.BaseStream)
-                    sr.Close()
                 End Using
                 dRatio = pic.Image.Width / pic.Image.Height
                 pic.Width = pic.Height * dRatio
