@@ -151,6 +151,20 @@ Public Class JobsTests
         Menu(f, "Delete Job")
         Assert.False(Directory.Exists(Path.GetDirectoryName(pelritoUtils.GetJobPath(sCopy))))
 
+        ' In direct mode Finish & Queue copies the job's SSF to the Outbox, also when the job is
+        ' finished again with a new SSF of that name.
+        pelritoUtils.SetConfigSetting("SYNC", "Direct Complete")
+        Dim sSSF As String = Path.ChangeExtension(pelritoUtils.GetJobPath("Pegs"), ".SSF")
+        For Each sSession As String In {"one", "two"}
+            File.WriteAllText(sSSF, sSession)
+            PickJob(f, "Pegs")
+            Answer(2)
+            Menu(f, "FinishJob")
+            Assert.True(File.Exists(Path.ChangeExtension(sSSF, ".FIN")))
+            Assert.Equal(sSession, File.ReadAllText(pelritoUtils.GetMyDaldarixFolder() & "\Outbox\Pegs.SSF"))
+        Next
+        pelritoUtils.SetConfigSetting("SYNC", "")
+
         ' A plain Finish queues nothing, so Delete All Finished removes that job and keeps the
         ' queued ones.
         PickJob(f, "Pegs")

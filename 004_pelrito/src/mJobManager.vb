@@ -367,8 +367,9 @@ Public Class mJobManager
             sOutSSFfile = sOutBoxFolder & "\" & IO.Path.GetFileName(sSSF)
             IO.File.Copy(sSSF, sOutSSFfile, True)
             ' Once copied to the Outbox, each SSF is renamed so a later finish does not send it
-            ' again. Move fails if a .backupSSF of that name already exists.
+            ' again. An older .backupSSF of that name, from an earlier finish, is replaced.
             sBakSSFfile = IO.Path.ChangeExtension(sSSF, ".backupSSF")
+            pelritoUtils.DeleteFile(sBakSSFfile)
             IO.File.Move(sSSF, sBakSSFfile)
         Next
     End Sub
