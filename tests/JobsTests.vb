@@ -202,6 +202,15 @@ Public Class JobsTests
         Assert.DoesNotContain("DoRecord Tree", Tiles(f))
         Menu(f, "MenuRecord-1")
         Assert.Contains("DoRecord Tree", Tiles(f))
+        ' With no symbol file, a repainted tile asks again for its class's preview.
+        Dim bTree As mButton = f.myMenu.Controls.OfType(Of mButton)().First(Function(b) CStr(GetField(b, "_sCmd")) = "DoRecord Tree")
+        Assert.True(WaitFor(Function() bTree.picBtn.Visible, 5))
+        Dim asPreviews As New List(Of String)
+        AddHandler f.myMenu.eMenuRequestFeaturePreview, Sub(ByRef pic As System.Windows.Forms.PictureBox, sFeature As String) asPreviews.Add(sFeature)
+        bTree.picBtn.Refresh()
+        Pump(0.3)
+        Assert.Contains("Tree", asPreviews)
+        Assert.DoesNotContain("DoRecord Tree", asPreviews)
 
         Menu(f, "DoRecord Tree")
         Assert.Equal("New Tree", f.Text)

@@ -476,9 +476,9 @@ Public Class mButton
     Private Sub picBtn_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picBtn.Paint
 
         ' The request is raised on every paint while the flag is set, and the handler receives
-        ' picBtn by reference.
+        ' picBtn by reference and the feature name, as ShowImage passes it.
         If _bRequestSymbolPreview Then
-            RaiseEvent eRequestSymbolPreview(picBtn, _sCmd)
+            RaiseEvent eRequestSymbolPreview(picBtn, _sCmd.Substring(9))
         End If
 
         If _sCornerMessage <> "" Then
