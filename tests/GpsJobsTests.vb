@@ -165,11 +165,13 @@ Public Class GpsJobsTests
             Dim sGps As String = Pty(_dir, "gps"), sLaser As String = Pty(_dir, "laser")
             Sim(sGps & "A 54.6,-5.9,20 --interval 500 --sigma 0.02")
             FreshConfig("COMPANY=ACME", "DEVICE=D1", "USERNAME=Ann", "AUTOSTARTGPS=Yes", "GPSPORT=" & sGps & "B", "LASERPORT=" & sLaser & "B",
-                        "GRID=3", "TARGETACC=0.05", "SCHEMA=Tree+Shot")
+                        "GRID=3", "TARGETACC=0.05", "SCHEMA=Tree+Shot", "SKIPFILLEDLASERFIELDS=True")
             WriteForm("Shot", "{FeatureType:""Point"",FeatureStyling:""Red,1""},", "{FieldName:""Bearing"",FieldDesc:""Bearing"",Default:""!LASER HA""},",
                       "{FieldName:""Vertical"",FieldDesc:""Vertical"",Default:""!LASER VA""},", "{FieldName:""Slope"",FieldDesc:""Slope"",Default:""!LASER SD""},")
             WriteForm("RD8K", "{FeatureType:""Point"",FeatureStyling:""Blue,1""},", "{FieldName:""Freq"",FieldDesc:""Freq"",Default:""!NMEA,1""},",
                       "{FieldName:""Depth"",FieldDesc:""Depth"",Default:""!NMEA,2""},")
+            WriteForm("Pit", "{FeatureType:""Point"",FeatureStyling:""Blue,1""},", "{FieldName:""Top"",FieldDesc:""Top"",Default:""!NMEA-NEXT,1""},",
+                      "{FieldName:""Base"",FieldDesc:""Base"",Default:""!NMEA-NEXT,1""},")
             f = StartMain()
             Assert.True(f.NMEA.bLaserON)
             Assert.True(WaitFor(Function() CInt(GetField(f, "_iFixType")) > 0, 10))
@@ -199,6 +201,26 @@ Public Class GpsJobsTests
             Assert.Equal({"7", "0.8"}, {FieldValue(f, "Freq"), FieldValue(f, "Depth")})
             Menu(f, "DataEntrySave")
             Assert.Contains("{_CLASS:""RD8K"",", File.ReadAllLines(pelritoUtils.GetConfigSetting("CURRENTJOB")).Last)
+
+            ' Each sentence fills the next blank !NMEA-NEXT field; the class's other counter
+            ' advances once, when the record is saved.
+            Dim sRun As String = pelritoUtils.GetMyDaldarixFolder() & "\Cache\Pit-AUTOINCRUN.txt"
+            pelritoUtils.WriteCompleteFile(sRun, "R1")
+            Sim(sLaser & "A --nmea Pit,0,x").WaitForExit(10000)
+            Assert.True(WaitFor(Function() f.Text = "New Pit", 5))
+            Sim(sLaser & "A --nmea Pit,1.5,x;Pit,2.5,x --interval 500").WaitForExit(10000)
+            Assert.True(WaitFor(Function() FieldValue(f, "Base") = "2.5", 5))
+            Assert.Equal("1.5", FieldValue(f, "Top"))
+            Menu(f, "DataEntrySave")
+            Assert.Equal("R2", pelritoUtils.ReadCompleteFile(sRun))
+
+            ' With SKIPFILLEDLASERFIELDS a sentence into an open record fills each blank field.
+            Sim(sLaser & "A --nmea RD8K,,,x").WaitForExit(10000)
+            Assert.True(WaitFor(Function() f.Text = "New RD8K", 5))
+            Sim(sLaser & "A --nmea RD8K,8,0.9,x").WaitForExit(10000)
+            Assert.True(WaitFor(Function() FieldValue(f, "Freq") = "8", 5))
+            Assert.Equal("0.9", FieldValue(f, "Depth"))
+            Menu(f, "DataEntrySave")
 
             Answer(2)
             Sim(sLaser & "A --nmea ERR,OPENING").WaitForExit(10000)

@@ -476,12 +476,12 @@ Partial Public Class mDataEntry
                                 SelectFromList(iRow, 0)
                                 Exit For
                             End If
-                            ' Calling GetUnfilledMandatoryFields here also writes the cache files
-                            ' it maintains.
-                            If _sClass.ToUpper.StartsWith("CALIPER") And GetUnfilledMandatoryFields() = "" Then TimerAutoAccept.Enabled = True
+                            ' For a caliper class, GetUnfilledMandatoryFields here also writes the
+                            ' cache files it maintains.
+                            If _sClass.ToUpper.StartsWith("CALIPER") AndAlso GetUnfilledMandatoryFields() = "" Then TimerAutoAccept.Enabled = True
                             Exit For
                         End If
-                        If bSkipFilledLaserFields Then Continue For
+                        If bSkipFilledLaserFields Then iRow += 1 : Continue For
                     End If
                 End If
             End If
