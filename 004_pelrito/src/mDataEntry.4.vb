@@ -96,6 +96,7 @@ Partial Public Class mDataEntry
         Dim iRow As Integer = 0
         Dim sParentJSON As String = ""
         Dim sFieldValue As String = ""
+        Dim lsAdvanced As New List(Of String)
         If Not lstDataEntry.Rows Is Nothing Then
             For Each oRow As Row In lstDataEntry.Rows
                 ' A label row, with the field JSON in column 1, comes before its value row, so
@@ -109,6 +110,7 @@ Partial Public Class mDataEntry
                         sFieldValue = oRow(0).ToString.Trim
                         sFieldValue = IncrementValue(sFieldValue, sPrev, False)
                         pelritoUtils.WriteCompleteFile(pelritoUtils.GetMyDaldarixFolder & "\Cache\" & sData, sFieldValue)
+                        lsAdvanced.Add(sData.ToUpper)
                     End If
                 Else
                     sParentJSON = oRow(1).ToString.Trim
@@ -117,10 +119,12 @@ Partial Public Class mDataEntry
             Next
         End If
 
-        ' Each cache file named <class>-AUTOINC*.txt is passed as both arguments, so its number
-        ' simply advances by one, e.g. "P10" becomes "P11".
+        ' Each other cache file named <class>-AUTOINC*.txt is passed as both arguments, so its
+        ' number simply advances by one, e.g. "P10" becomes "P11". A file a field of the form has
+        ' just advanced is left alone.
         Dim aoOtherAutoInc As String() = System.IO.Directory.GetFiles(pelritoUtils.GetMyDaldarixFolder & "\Cache", _sClass & "-AUTOINC*.txt")
         For Each sFileinCache As String In aoOtherAutoInc
+            If lsAdvanced.Contains(Path.GetFileName(sFileinCache).ToUpper) Then Continue For
             sFieldValue = pelritoUtils.ReadCompleteFile(sFileinCache)
             Dim sExistingVal As String = pelritoUtils.ReadCompleteFile(sFileinCache)
             sFieldValue = IncrementValue(sFieldValue, sExistingVal, True)
