@@ -512,6 +512,13 @@ Partial Public Class mDataEntry
     Private Sub HighlihgtAndEnsureVisible(ByVal iRow As Integer)
         Try
             iRow = FindBestTopRowToShow(iRow)
+            ' The scroll value counts fields on the screen, so the visible rows above that top
+            ' row are counted and halved.
+            Dim iVisibleRows As Integer = 0
+            For i As Integer = 0 To iRow - 1
+                If lstDataEntry.Rows(i).Height > 0 Then iVisibleRows += 1
+            Next
+            iRow = iVisibleRows \ 2
             ' The value is clamped to the scrollbar range, and any exception while scrolling is
             ' ignored.
             If iRow > myVScroll.Maximum Then iRow = myVScroll.Maximum
